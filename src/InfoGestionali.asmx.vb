@@ -69,8 +69,8 @@ Public Class InfoGestionali
 
                 Using AliquoteIVA As New AliquoteIVA(My.Settings.DBParams)
                     For Each AliqIVA In AliquoteIVA.GetAliquote()
-                        dt.Columns.Add(New DataColumn($"AIVA{AliqIVA.ToString("#0.##", Globalization.CultureInfo.InvariantCulture)}", GetType(Decimal)) With {.DefaultValue = 0D})
-                        If AddFatturato Then dt.Columns.Add(New DataColumn($"FAIVA{AliqIVA.ToString("#0.##", Globalization.CultureInfo.InvariantCulture)}", GetType(Decimal)) With {.DefaultValue = 0D})
+                        dt.Columns.Add(New DataColumn($"AIVA{AliqIVA.ToString("#0.##", System.Globalization.CultureInfo.InvariantCulture)}", GetType(Decimal)) With {.DefaultValue = 0D})
+                        If AddFatturato Then dt.Columns.Add(New DataColumn($"FAIVA{AliqIVA.ToString("#0.##", System.Globalization.CultureInfo.InvariantCulture)}", GetType(Decimal)) With {.DefaultValue = 0D})
                     Next
                 End Using
 
@@ -125,14 +125,14 @@ Public Class InfoGestionali
                     For j As Integer = 0 To dt.Columns.Count - 1
                         Dim col As DataColumn = dt.Columns(j)
                         If col.ColumnName.StartsWith("AIVA") Then
-                            AliqIVA = Decimal.Parse(col.ColumnName.Remove(0, 4), Globalization.CultureInfo.InvariantCulture)
+                            AliqIVA = Decimal.Parse(col.ColumnName.Remove(0, 4), System.Globalization.CultureInfo.InvariantCulture)
                             Dim dr As DataRow = IVA_Dett.Rows.Find({IDInfoCtrlIncasso, AliqIVA})
                             If dr IsNot Nothing Then
                                 r(col.ColumnName) = dr("Importo")
                             End If
                         End If
                         If col.ColumnName.StartsWith("FAIVA") Then
-                            AliqIVA = Decimal.Parse(col.ColumnName.Remove(0, 5), Globalization.CultureInfo.InvariantCulture)
+                            AliqIVA = Decimal.Parse(col.ColumnName.Remove(0, 5), System.Globalization.CultureInfo.InvariantCulture)
                             Dim dr As DataRow = IVA_Dett2.Rows.Find({IDInfoCtrlIncasso, AliqIVA})
                             If dr IsNot Nothing Then
                                 r(col.ColumnName) = dr("Importo")
@@ -214,19 +214,19 @@ Public Class InfoGestionali
                         Dim LogModifiche As String = infoIncassi.LogModifiche
 
                         If infoIncassi.Corrispettivo <> infoIncassiInUso.Corrispettivo Then
-                            If Not String.IsNullOrEmpty(infoIncassi.LogModifiche) Then LogModifiche &= vbNewLine
+                            If Not String.IsNullOrEmpty(LogModifiche) Then LogModifiche &= vbNewLine
                             LogModifiche &= $"{Now:dd-MM-yyyy HH:mm:ss} - Corrispettivo {infoIncassiInUso.Corrispettivo:#,##0.00} -> {infoIncassi.Corrispettivo:#,##0.00}"
                         End If
                         If infoIncassiInUso.SaldoCassaIniziale <> 0 AndAlso infoIncassi.SaldoCassaIniziale <> infoIncassiInUso.SaldoCassaIniziale Then
-                            If Not String.IsNullOrEmpty(infoIncassi.LogModifiche) Then LogModifiche &= vbNewLine
+                            If Not String.IsNullOrEmpty(LogModifiche) Then LogModifiche &= vbNewLine
                             LogModifiche &= $"{Now:dd-MM-yyyy HH:mm:ss} - Saldo Cassa Iniziale {infoIncassiInUso.SaldoCassaIniziale:#,##0.00} -> {infoIncassi.SaldoCassaIniziale:#,##0.00}"
                         End If
                         If infoIncassiInUso.VersamentiBanca <> 0 AndAlso infoIncassi.VersamentiBanca <> infoIncassiInUso.VersamentiBanca Then
-                            If Not String.IsNullOrEmpty(infoIncassi.LogModifiche) Then LogModifiche &= vbNewLine
+                            If Not String.IsNullOrEmpty(LogModifiche) Then LogModifiche &= vbNewLine
                             LogModifiche &= $"{Now:dd-MM-yyyy HH:mm:ss} - Versamenti Banca {infoIncassiInUso.VersamentiBanca:#,##0.00} -> {infoIncassi.VersamentiBanca:#,##0.00}"
                         End If
                         If infoIncassiInUso.UsciteCassa <> 0 AndAlso infoIncassi.UsciteCassa <> infoIncassiInUso.UsciteCassa Then
-                            If Not String.IsNullOrEmpty(infoIncassi.LogModifiche) Then LogModifiche &= vbNewLine
+                            If Not String.IsNullOrEmpty(LogModifiche) Then LogModifiche &= vbNewLine
                             LogModifiche &= $"{Now:dd-MM-yyyy HH:mm:ss} - Uscite Cassa {infoIncassiInUso.UsciteCassa:#,##0.00} -> {infoIncassi.UsciteCassa:#,##0.00}"
                         End If
 
@@ -234,12 +234,12 @@ Public Class InfoGestionali
                             If col.ColumnName.StartsWith("AIVA") Then
                                 IVA_CurrRow.SetDefault()
                                 IVA_CurrRow.IDInfoCtrlIncasso = infoIncassi.ID
-                                IVA_CurrRow.Aliquota = Decimal.Parse(col.ColumnName.Remove(0, 4), Globalization.CultureInfo.InvariantCulture)
+                                IVA_CurrRow.Aliquota = Decimal.Parse(col.ColumnName.Remove(0, 4), System.Globalization.CultureInfo.InvariantCulture)
                                 IVA_CurrRow.Importo = r(col.ColumnName)
 
                                 IVA_InUso = IVA_InfoCtrlIncassi.GetItem(IVA_CurrRow.IDInfoCtrlIncasso, IVA_CurrRow.Aliquota)
                                 If IVA_InUso.Importo <> IVA_CurrRow.Importo Then
-                                    If Not String.IsNullOrEmpty(infoIncassi.LogModifiche) Then LogModifiche &= vbNewLine
+                                    If Not String.IsNullOrEmpty(LogModifiche) Then LogModifiche &= vbNewLine
                                     LogModifiche &= $"{Now:dd-MM-yyyy HH:mm:ss} - IVA {IVA_InUso.Aliquota:#0.##}% {IVA_InUso.Importo:#,##0.00} -> {IVA_CurrRow.Importo:#,##0.00}"
                                 End If
                                 IVA_InfoCtrlIncassi.AddItem(IVA_CurrRow)
@@ -251,7 +251,7 @@ Public Class InfoGestionali
 
                                 CC_InUso = CC_InfoCtrlIncassi.GetItem(CC_CurrRow.IDInfoCtrlIncasso, CC_CurrRow.IDCircuitoCassless)
                                 If CC_InUso.Importo <> 0 AndAlso CC_InUso.Importo <> CC_CurrRow.Importo Then
-                                    If Not String.IsNullOrEmpty(infoIncassi.LogModifiche) Then LogModifiche &= vbNewLine
+                                    If Not String.IsNullOrEmpty(LogModifiche) Then LogModifiche &= vbNewLine
                                     LogModifiche &= $"{Now:dd-MM-yyyy HH:mm:ss} - {CC_InUso.DescrCircuitoCashless} {CC_InUso.Importo:#,##0.00} -> {CC_CurrRow.Importo:#,##0.00}"
                                 End If
                                 CC_InfoCtrlIncassi.AddItem(CC_CurrRow)

@@ -119,4 +119,16 @@ Namespace My
 
         Private _Configurazioni As Configurazioni
     End Class
+    <Global.Microsoft.VisualBasic.HideModuleName(),  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute()>  _
+    Friend Module MySettingsProperty
+        
+        <Global.System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")>  _
+        Friend ReadOnly Property Settings() As Global.CronoWS.My.MySettings
+            Get
+                Return Global.CronoWS.My.MySettings.Default
+            End Get
+        End Property
+    End Module
 End Namespace
