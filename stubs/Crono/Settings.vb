@@ -40,7 +40,7 @@ Namespace Settings
         End Sub
 
         Public Function GetItemID(IDPV As Integer, CodTipo As Integer, Data As Date) As Long
-            Return CLng(If(Scalare("SELECT IDLogFlusso FROM LogFlusso WHERE IDPV = @p0 AND CodTipo = @p1 AND Data = @p2", IDPV, CodTipo, Data), -1L))
+            Return CLng(If(Scalare("SELECT IDLogFlusso FROM LogFlusso WHERE IDPV = @p0 AND CodTipo = @p1 AND CAST(Data AS DATE) = CAST(@p2 AS DATE)", IDPV, CodTipo, Data), -1L))
         End Function
     End Class
 

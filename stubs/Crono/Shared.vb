@@ -8,7 +8,7 @@ Namespace [Shared]
 
     Public Class Stringhe
 
-        ''' <summary>Codifica simmetrica: i byte UTF-8 del testo in XOR con quelli della chiave, poi Base64.</summary>
+        ''' <summary>Codifica simmetrica: i byte UTF-8 del testo in XOR con l'impronta SHA-256 della chiave, poi Base64.</summary>
         Public Shared Function Encode(Text As String, Key As String) As String
             Return Convert.ToBase64String(Mescola(Encoding.UTF8.GetBytes(Text), Key))
         End Function
@@ -18,7 +18,10 @@ Namespace [Shared]
         End Function
 
         Private Shared Function Mescola(Dati As Byte(), Key As String) As Byte()
-            Dim Chiave As Byte() = Encoding.UTF8.GetBytes(Key)
+            Dim Chiave As Byte()
+            Using Impronta As Security.Cryptography.SHA256 = Security.Cryptography.SHA256.Create()
+                Chiave = Impronta.ComputeHash(Encoding.UTF8.GetBytes(Key))
+            End Using
             For i As Integer = 0 To Dati.Length - 1
                 Dati(i) = Dati(i) Xor Chiave(i Mod Chiave.Length)
             Next

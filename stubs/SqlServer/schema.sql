@@ -1,3 +1,4 @@
+-- Stand-in for the maker's SQL Server database, in MariaDB's dialect: the tables, views and stored procedures that stubs/Crono and src/ use.
 -- Stand-in for the maker's database: users, data-flow logs and configuration values (Crono.Settings).
 
 CREATE TABLE Utente (
@@ -608,3 +609,137 @@ CREATE TABLE ClienteFatturazione_PagamentoScadenza (
     Importo DECIMAL(18,2) DEFAULT 0,
     PRIMARY KEY (IDPagamentoClienteFatt, IDScadenzaPagClienteFatt)
 );
+-- Stand-in for the maker's database: the reports on customer orders (by delivery date) and on fidelity cards (holders' data
+-- stored with AES_ENCRYPT and the pass phrase; spend = receipt totals). Comma lists; an empty Magazzino list means all.
+
+ALTER TABLE DocVendTestata ADD COLUMN IF NOT EXISTS DataConsegna DATETIME DEFAULT '1900-01-01';
+
+CREATE TABLE RepartoProd (
+    IDRepartoProd INT AUTO_INCREMENT PRIMARY KEY,
+    Codice VARCHAR(20) DEFAULT '',
+    Descrizione VARCHAR(100) DEFAULT ''
+);
+
+CREATE VIEW viewRptArticoliOrdinati AS
+SELECT t.DataConsegna, t.CodStato, t.IDPV, COALESCE(pv.Codice, '') AS CodPV, t.IDClienteFatt, COALESCE(cf.RagioneSociale, '') AS RagioneSociale,
+       COALESCE(a.IDRepartoProd, -1) AS IDRepartoProd, COALESCE(rp.Descrizione, '') AS DescrRepartoProd, r.IDArt, COALESCE(a.Codice, r.CodArt) AS CodArt, COALESCE(a.Descrizione, r.Descrizione) AS Descrizione,
+       r.Quantita, r.QtaMisura
+FROM DocVendTestata t
+JOIN DocVendRighe r ON r.IDDocVendTestata = t.IDDocVendTestata
+LEFT JOIN Articolo a ON a.IDArt = r.IDArt
+LEFT JOIN RepartoProd rp ON rp.IDRepartoProd = a.IDRepartoProd
+LEFT JOIN PuntoVendita pv ON pv.IDPV = t.IDPV
+LEFT JOIN ClienteFatturazione cf ON cf.IDClienteFatt = t.IDClienteFatt
+WHERE t.CodTipo = 8 AND r.IDArt <> -1;
+
+CREATE TABLE RaccoltaFid (
+    IDRaccoltaFid INT AUTO_INCREMENT PRIMARY KEY,
+    Codice VARCHAR(20) DEFAULT '',
+    Descrizione VARCHAR(100) DEFAULT ''
+);
+
+CREATE TABLE ClienteFid (
+    IDClienteFid INT AUTO_INCREMENT PRIMARY KEY,
+    Cognome VARBINARY(512),
+    Nome VARBINARY(512),
+    Email VARBINARY(512)
+);
+
+CREATE TABLE TesseraFid (
+    IDTesseraFid INT AUTO_INCREMENT PRIMARY KEY,
+    Codice VARCHAR(30) DEFAULT '' UNIQUE,
+    IDClienteFid INT DEFAULT -1
+);
+
+ALTER TABLE Scontrino ADD COLUMN IF NOT EXISTS IDTesseraFid INT NOT NULL DEFAULT -1;
+
+DELIMITER $$
+CREATE PROCEDURE uspRptArticoliOrdinati(DataConsInizio DATE, DataConsFine DATE, IDRepartiProd TEXT)
+BEGIN
+    SELECT IDRepartoProd, DescrRepartoProd, IDArt, CodArt, Descrizione, SUM(Quantita) AS Quantita, SUM(QtaMisura) AS QtaMisura
+    FROM viewRptArticoliOrdinati
+    WHERE CAST(DataConsegna AS DATE) BETWEEN DataConsInizio AND DataConsFine
+      AND (IFNULL(IDRepartiProd, '') = '' OR FIND_IN_SET(IDRepartoProd, IDRepartiProd))
+    GROUP BY IDRepartoProd, DescrRepartoProd, IDArt, CodArt, Descrizione
+    ORDER BY DescrRepartoProd, CodArt;
+END$$
+
+CREATE PROCEDURE uspRptArticoliOrdinatiPV(IDPuntiVendita TEXT, DataConsInizio DATE, DataConsFine DATE, CodStato TEXT)
+BEGIN
+    SELECT IDPV, CodPV, IDArt, CodArt, Descrizione, SUM(Quantita) AS Quantita, SUM(QtaMisura) AS QtaMisura
+    FROM viewRptArticoliOrdinati v
+    WHERE CAST(DataConsegna AS DATE) BETWEEN DataConsInizio AND DataConsFine
+      AND (IFNULL(IDPuntiVendita, '') = '' OR FIND_IN_SET(v.IDPV, IDPuntiVendita))
+      AND (IFNULL(CodStato, '') = '' OR FIND_IN_SET(v.CodStato, CodStato))
+    GROUP BY IDPV, CodPV, IDArt, CodArt, Descrizione
+    ORDER BY CodPV, CodArt;
+END$$
+
+CREATE PROCEDURE uspRptArticoliOrdinatiPVCliente(IDPuntiVendita TEXT, DataConsInizio DATE, DataConsFine DATE, CodStato TEXT)
+BEGIN
+    SELECT IDPV, CodPV, IDClienteFatt, RagioneSociale, IDArt, CodArt, Descrizione, SUM(Quantita) AS Quantita, SUM(QtaMisura) AS QtaMisura
+    FROM viewRptArticoliOrdinati v
+    WHERE CAST(DataConsegna AS DATE) BETWEEN DataConsInizio AND DataConsFine
+      AND (IFNULL(IDPuntiVendita, '') = '' OR FIND_IN_SET(v.IDPV, IDPuntiVendita))
+      AND (IFNULL(CodStato, '') = '' OR FIND_IN_SET(v.CodStato, CodStato))
+    GROUP BY IDPV, CodPV, IDClienteFatt, RagioneSociale, IDArt, CodArt, Descrizione
+    ORDER BY CodPV, RagioneSociale, CodArt;
+END$$
+
+CREATE PROCEDURE uspRptArticoliOrdinatiPVRepProdCliente(IDPuntiVendita TEXT, IDRepartiProd TEXT, DataConsInizio DATE, DataConsFine DATE, CodStato TEXT)
+BEGIN
+    SELECT IDPV, CodPV, IDRepartoProd, DescrRepartoProd, IDClienteFatt, RagioneSociale, IDArt, CodArt, Descrizione,
+           SUM(Quantita) AS Quantita, SUM(QtaMisura) AS QtaMisura
+    FROM viewRptArticoliOrdinati v
+    WHERE CAST(DataConsegna AS DATE) BETWEEN DataConsInizio AND DataConsFine
+      AND (IFNULL(IDPuntiVendita, '') = '' OR FIND_IN_SET(v.IDPV, IDPuntiVendita))
+      AND (IFNULL(IDRepartiProd, '') = '' OR FIND_IN_SET(v.IDRepartoProd, IDRepartiProd))
+      AND (IFNULL(CodStato, '') = '' OR FIND_IN_SET(v.CodStato, CodStato))
+    GROUP BY IDPV, CodPV, IDRepartoProd, DescrRepartoProd, IDClienteFatt, RagioneSociale, IDArt, CodArt, Descrizione
+    ORDER BY CodPV, DescrRepartoProd, RagioneSociale, CodArt;
+END$$
+
+CREATE PROCEDURE uspRptEstrattoContoTesseraRaccolta(CodTessera VARCHAR(30), IDRaccoltaFid INT, PassPhrase VARCHAR(255))
+BEGIN
+    SELECT tf.Codice AS CodTessera, CAST(AES_DECRYPT(c.Cognome, PassPhrase) AS CHAR) AS Cognome, CAST(AES_DECRYPT(c.Nome, PassPhrase) AS CHAR) AS Nome,
+           s.IDScontrino, COALESCE(pv.Codice, '') AS CodPV, s.NumTransazione, s.Inizio AS Data, s.Totale, SUM(d.Punti) AS Punti,
+           SUM(SUM(d.Punti)) OVER (ORDER BY s.Inizio, s.IDScontrino) AS PuntiProgressivi
+    FROM TesseraFid tf
+    JOIN Scontrino s ON s.IDTesseraFid = tf.IDTesseraFid
+    JOIN ScontrinoDettaglio d ON d.IDScontrino = s.IDScontrino AND d.IDRaccoltaFid = IDRaccoltaFid AND d.CodStato = 1
+    LEFT JOIN ClienteFid c ON c.IDClienteFid = tf.IDClienteFid
+    LEFT JOIN PuntoVendita pv ON pv.IDPV = s.IDPV
+    WHERE tf.Codice = CodTessera
+    GROUP BY s.IDScontrino
+    ORDER BY s.Inizio, s.IDScontrino;
+END$$
+
+CREATE PROCEDURE uspRptFidelityClientiCrescitaFlessione(IDPuntiVendita TEXT, DataInizio1 DATE, DataFine1 DATE, DataInizio2 DATE, DataFine2 DATE, PassPhrase VARCHAR(255))
+BEGIN
+    SELECT c.IDClienteFid, CAST(AES_DECRYPT(c.Cognome, PassPhrase) AS CHAR) AS Cognome, CAST(AES_DECRYPT(c.Nome, PassPhrase) AS CHAR) AS Nome,
+           CAST(AES_DECRYPT(c.Email, PassPhrase) AS CHAR) AS Email, x.Spesa1, x.Spesa2, x.Spesa2 - x.Spesa1 AS Variazione,
+           ROUND(100 * (x.Spesa2 - x.Spesa1) / NULLIF(x.Spesa1, 0), 2) AS VariazionePerc
+    FROM (SELECT tf.IDClienteFid,
+                 SUM(CASE WHEN CAST(s.Inizio AS DATE) BETWEEN DataInizio1 AND DataFine1 THEN s.Totale ELSE 0 END) AS Spesa1,
+                 SUM(CASE WHEN CAST(s.Inizio AS DATE) BETWEEN DataInizio2 AND DataFine2 THEN s.Totale ELSE 0 END) AS Spesa2
+          FROM Scontrino s JOIN TesseraFid tf ON tf.IDTesseraFid = s.IDTesseraFid
+          WHERE FIND_IN_SET(s.IDPV, IDPuntiVendita)
+            AND ((CAST(s.Inizio AS DATE) BETWEEN DataInizio1 AND DataFine1) OR (CAST(s.Inizio AS DATE) BETWEEN DataInizio2 AND DataFine2))
+          GROUP BY tf.IDClienteFid) x
+    JOIN ClienteFid c ON c.IDClienteFid = x.IDClienteFid
+    ORDER BY Variazione, c.IDClienteFid;
+END$$
+
+CREATE PROCEDURE uspRptFidelityClientiAttiviPeriodo(IDPuntiVendita TEXT, DataInizio DATE, DataFine DATE, ValSpesaMin DECIMAL(18,4), ValSpesaMax DECIMAL(18,4), PassPhrase VARCHAR(255))
+BEGIN
+    SELECT c.IDClienteFid, CAST(AES_DECRYPT(c.Cognome, PassPhrase) AS CHAR) AS Cognome, CAST(AES_DECRYPT(c.Nome, PassPhrase) AS CHAR) AS Nome,
+           CAST(AES_DECRYPT(c.Email, PassPhrase) AS CHAR) AS Email, x.NumScontrini, x.Spesa
+    FROM (SELECT tf.IDClienteFid, COUNT(*) AS NumScontrini, SUM(s.Totale) AS Spesa
+          FROM Scontrino s JOIN TesseraFid tf ON tf.IDTesseraFid = s.IDTesseraFid
+          WHERE FIND_IN_SET(s.IDPV, IDPuntiVendita) AND CAST(s.Inizio AS DATE) BETWEEN DataInizio AND DataFine
+          GROUP BY tf.IDClienteFid) x
+    JOIN ClienteFid c ON c.IDClienteFid = x.IDClienteFid
+    WHERE x.Spesa BETWEEN ValSpesaMin AND ValSpesaMax
+    ORDER BY x.Spesa DESC, c.IDClienteFid;
+END$$
+DELIMITER ;

@@ -11,6 +11,8 @@ Public Class Ambiente
 
     Public Const PasswordDB As String = "CronoTest2026"
     Public Const StringID As String = "CronoWS-Negozi"
+    ''' <summary>Un suffisso diverso a ogni esecuzione, per codici che non si ripetono nello stesso database.</summary>
+    Public Shared ReadOnly Giro As String = Now.ToString("HHmmss")
     Private Shared _Pronto As Boolean
 
     Public Shared Sub Prepara()
@@ -31,12 +33,22 @@ Public Class Ambiente
         Return New Crono.Shared.SevenZipCompress().CompressDataTable(Tabella)
     End Function
 
-    ''' <summary>Esegue SQL sul database dei servizi, per preparare i dati di un test.</summary>
-    Public Shared Function Esegui(SQL As String) As DataTable
-        Dim Server As New Crono.DB.SqlServer.MSSqlServer()
-        Using Conn As SqlClient.SqlConnection = Server.OpenDBConn(Global.CronoWS.My.MySettings.Default.DBParams, 400, 120)
-            Return Server.GetDataTable(SQL, Conn, "Dati", 0, Nothing)
+    ''' <summary>Esegue SQL sul database dei servizi, con i valori come parametri @p0, @p1 e così via, per preparare i dati di un test.</summary>
+    Public Shared Function Esegui(SQL As String, ParamArray Valori As Object()) As DataTable
+        Dim Dati As New DataTable("Dati")
+        Using Conn As SqlClient.SqlConnection = New Crono.DB.SqlServer.MSSqlServer().OpenDBConn(Global.CronoWS.My.MySettings.Default.DBParams, 400, 120),
+              Adapter As New SqlClient.SqlDataAdapter(SQL, Conn)
+            For i As Integer = 0 To Valori.Length - 1
+                Adapter.SelectCommand.Parameters.AddWithValue($"@p{i}", Valori(i))
+            Next
+            Adapter.Fill(Dati)
         End Using
+        Return Dati
+    End Function
+
+    ''' <summary>Inserisce un record e ne dà la chiave.</summary>
+    Public Shared Function Inserisci(SQL As String, ParamArray Valori As Object()) As Integer
+        Return CInt(Esegui(SQL & "; SELECT LAST_INSERT_ID()", Valori).Rows(0)(0))
     End Function
 
 End Class

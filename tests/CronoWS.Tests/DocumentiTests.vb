@@ -34,17 +34,17 @@ Public Class DocumentiTests
 
     <Fact>
     Public Sub ClientiFatt_AggiungeTrovaElencaAggiornaEElimina()
-        Dim A As Documenti.ClientiFatt_AddItemResult = Servizio.ClientiFatt_AddItem(Token, NuovoCliente("T3A", "Alfa Srl", "01234567890"), True)
-        Dim B As Documenti.ClientiFatt_AddItemResult = Servizio.ClientiFatt_AddItem(Token, NuovoCliente(String.Empty, "Beta Spa", "09876543210"), False)
+        Dim A As Documenti.ClientiFatt_AddItemResult = Servizio.ClientiFatt_AddItem(Token, NuovoCliente("T3A" & Ambiente.Giro, "Alfa Srl", "01234" & Ambiente.Giro), True)
+        Dim B As Documenti.ClientiFatt_AddItemResult = Servizio.ClientiFatt_AddItem(Token, NuovoCliente(String.Empty, "Beta Spa", "09876" & Ambiente.Giro), False)
         Assert.Equal(ClientiFatt_CheckItemResult.NoError, B.ClientiFatt_CheckItemResult)
         Assert.False(String.IsNullOrEmpty(B.Codice))
 
-        Assert.Equal(A.ID, Servizio.ClientiFatt_GetItemID("T3A"))
+        Assert.Equal(A.ID, Servizio.ClientiFatt_GetItemID("T3A" & Ambiente.Giro))
         Assert.Equal(B.ID, Servizio.ClientiFatt_GetItemID(B.Codice))
-        Assert.Equal(A.ID, Servizio.ClientiFatt_GetItemID2("01234567890", String.Empty))
+        Assert.Equal(A.ID, Servizio.ClientiFatt_GetItemID2("01234" & Ambiente.Giro, String.Empty))
 
         Dim Filtro As String = $"IDClienteFatt IN ({A.ID}, {B.ID})"
-        Assert.Equal("Alfa Srl", Servizio.ClientiFatt_ItemList(Token, Nothing, "Codice = 'T3A'", Nothing).Rows(0)("RagioneSociale"))
+        Assert.Equal("Alfa Srl", Servizio.ClientiFatt_ItemList(Token, Nothing, $"Codice = 'T3A{Ambiente.Giro}'", Nothing).Rows(0)("RagioneSociale"))
         Dim Elenco As DataTable = Ambiente.Tabella(Servizio.ClientiFatt_ItemListC(Token, {"IDClienteFatt", "RagioneSociale"}, Filtro, "RagioneSociale DESC"))
         Assert.Equal("ClienteFatturazione", Elenco.TableName)
         Assert.Equal({"Beta Spa", "Alfa Srl"}, Elenco.Rows.Cast(Of DataRow).Select(Function(r) r("RagioneSociale").ToString()))
@@ -54,12 +54,12 @@ Public Class DocumentiTests
         Assert.Equal(2, Servizio.ClientiFatt_GetPageCount(1, Filtro))
 
         Dim Item As ClientiFatt.ClienteFatt = Servizio.ClientiFatt_GetItem(Token, A.ID)
-        Assert.Equal("01234567890", Item.PartitaIVA)
+        Assert.Equal("01234" & Ambiente.Giro, Item.PartitaIVA)
         Item.RagioneSociale = "Alfa Due Srl"
         Assert.Equal(A.ID, Servizio.ClientiFatt_AddItem(Token, Item, True).ID)
         Assert.Equal("Alfa Due Srl", Servizio.ClientiFatt_GetItem(Token, A.ID).RagioneSociale)
 
-        Dim Doppio As Documenti.ClientiFatt_AddItemResult = Servizio.ClientiFatt_AddItem(Token, NuovoCliente("T3A", "Gamma", "11111111111"), True)
+        Dim Doppio As Documenti.ClientiFatt_AddItemResult = Servizio.ClientiFatt_AddItem(Token, NuovoCliente("T3A" & Ambiente.Giro, "Gamma", "11111" & Ambiente.Giro), True)
         Assert.NotEqual(ClientiFatt_CheckItemResult.NoError, Doppio.ClientiFatt_CheckItemResult)
         Assert.Equal(-1, Doppio.ID)
 

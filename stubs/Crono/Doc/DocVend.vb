@@ -131,7 +131,7 @@ Namespace Doc
         End Function
 
         ''' <summary>
-        ''' Lo stato di ogni documento da quanto delle sue righe è ripreso da altri documenti (o evaso):
+        ''' Lo stato di ogni documento da quanto delle sue righe (non descrittive) è ripreso da altri documenti (o evaso):
         ''' nulla = Nuovo, tutte le righe = Evaso, altrimenti EvasoParzialmente.
         ''' </summary>
         Public Sub CheckDocRifConsistence(IDs As Collection(Of Long))
@@ -139,7 +139,8 @@ Namespace Doc
                 Dim Righe As DataRow() = Leggi("SELECT o.Quantita, o.FLEvaso, GREATEST(COALESCE(SUM(x.Quantita), 0), o.QuantitaEvasa) AS QtaRif " &
                                                "FROM DocVendRighe o LEFT JOIN DocVendRighe x ON x.IDDocVendTestataRif = o.IDDocVendTestata " &
                                                "AND x.NumRigaRif = o.NumRiga AND x.IDDocVendTestata <> o.IDDocVendTestata " &
-                                               "WHERE o.IDDocVendTestata = @p0 AND o.Quantita <> 0 GROUP BY o.NumRiga, o.Quantita, o.FLEvaso, o.QuantitaEvasa", ID).Select()
+                                               "WHERE o.IDDocVendTestata = @p0 AND o.Quantita <> 0 AND o.CodTipo <> @p1 GROUP BY o.NumRiga, o.Quantita, o.FLEvaso, o.QuantitaEvasa",
+                                               ID, DocVendRiga_Tipo.Descrizione).Select()
                 Dim Evase As Integer = Righe.Count(Function(r) CBool(r("FLEvaso")) OrElse CDec(r("QtaRif")) >= CDec(r("Quantita")))
                 Dim Toccate As Integer = Righe.Count(Function(r) CBool(r("FLEvaso")) OrElse CDec(r("QtaRif")) <> 0)
                 SetItemStato({ID}, If(Righe.Length > 0 AndAlso Evase = Righe.Length, DocVendTestata_Stato.Evaso,

@@ -95,6 +95,12 @@ Namespace Doc
             Vista = "viewDocVendRiepilogoIVA"
         End Sub
 
+        ''' <summary>Scrive o sostituisce la voce di quell'aliquota: il ricalcolo riscrive il riepilogo.</summary>
+        Public Overrides Sub AddItem(ByRef Item As DocVendRiepilogoIVA)
+            Esegui("REPLACE INTO DocVendRiepilogoIVA (IDDocVendTestata, IDAliquotaIVA, Imponibile, Imposta) VALUES (@p0, @p1, @p2, @p3)",
+                   Item.IDDocVendTestata, Item.IDAliquotaIVA, Item.Imponibile, Item.Imposta)
+        End Sub
+
         Public Sub ClearAllRows(IDDocVendTestata As Long)
             Esegui("DELETE FROM DocVendRiepilogoIVA WHERE IDDocVendTestata = @p0", IDDocVendTestata)
         End Sub
