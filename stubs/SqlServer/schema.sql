@@ -305,6 +305,7 @@ CREATE TABLE DocVendTestata (
     Numero BIGINT DEFAULT 0,
     Suffisso VARCHAR(20) DEFAULT '',
     Data DATETIME DEFAULT '1900-01-01',
+    DataConsegna DATETIME DEFAULT '1900-01-01',
     CodTipo INT DEFAULT 1,
     CodStato INT DEFAULT 0,
     IDPV INT DEFAULT -1,
@@ -380,9 +381,14 @@ CREATE TABLE DocVendRighe (
     INDEX IX_DocVendRighe_Scontrino (IDScontrino)
 );
 
+-- CodArt: the code of the article that IDArt names, else the one stored.
 CREATE VIEW viewDocVendRighe AS
-SELECT r.*, COALESCE(u.Sigla, '') AS SiglaUnitaMisura
-FROM DocVendRighe r LEFT JOIN UnitaMisura u ON u.IDUnitaMisura = r.IDUnitaMisura;
+SELECT r.IDDocVendTestata, r.NumRiga, r.CodTipo, r.IDArt, COALESCE(a.Codice, r.CodArt) AS CodArt, r.CodTipoVendArt, r.IDLotto, r.Lotto,
+       r.CodTipoLotto, r.DataLotto, r.DataScadenzaLotto, r.Descrizione, r.AliquotaIVA, r.CodAliquotaIVA, r.Prezzo, r.ScontoVal, r.ScontoPerc,
+       r.CostoAggVal, r.CostoAggPerc, r.PrezzoNetto, r.PezziImballo, r.IDUnitaMisura, r.Quantita, r.QtaMisura, r.Imponibile, r.Imposta,
+       r.IDScontrino, r.IDDocVendTestataRif, r.NumRigaRif, r.ArtCompostoNumRigaRif, r.Nota, r.QuantitaEvasa, r.QtaMisuraEvasa, r.FLEvaso,
+       r.CodOmaggio, r.ValVentilazione, r.TimeStampCol, COALESCE(u.Sigla, '') AS SiglaUnitaMisura
+FROM DocVendRighe r LEFT JOIN Articolo a ON a.IDArt = r.IDArt LEFT JOIN UnitaMisura u ON u.IDUnitaMisura = r.IDUnitaMisura;
 
 CREATE TABLE DocVendRiepilogoIVA (
     IDDocVendTestata BIGINT NOT NULL,
@@ -415,10 +421,10 @@ WHERE t.CodTipo = 8 AND r.CodTipo <> 1;
 DELIMITER $$
 CREATE PROCEDURE uspGetElencoSemplificatoDocVendRige(IN IDDocVendTestata BIGINT)
 BEGIN
-    SELECT r.NumRiga, r.CodTipo, 1 AS FLValida, r.IDArt, r.CodArt, '' AS CodArtCassa, r.Descrizione, r.AliquotaIVA, r.CodAliquotaIVA,
+    SELECT r.NumRiga, r.CodTipo, 1 AS FLValida, r.IDArt, COALESCE(a.Codice, r.CodArt) AS CodArt, '' AS CodArtCassa, r.Descrizione, r.AliquotaIVA, r.CodAliquotaIVA,
            r.Prezzo, COALESCE(u.Sigla, '') AS SiglaUM, r.Quantita, r.QtaMisura, r.Imponibile, r.Imposta, r.IDScontrino,
            r.ArtCompostoNumRigaRif, r.CodOmaggio
-    FROM DocVendRighe r LEFT JOIN UnitaMisura u ON u.IDUnitaMisura = r.IDUnitaMisura
+    FROM DocVendRighe r LEFT JOIN Articolo a ON a.IDArt = r.IDArt LEFT JOIN UnitaMisura u ON u.IDUnitaMisura = r.IDUnitaMisura
     WHERE r.IDDocVendTestata = IDDocVendTestata
     ORDER BY r.NumRiga;
 END$$
@@ -474,9 +480,10 @@ CREATE TABLE Scontrino (
     IDRegCassa INT NOT NULL DEFAULT -1,
     IDOperatoreRegCassa INT NOT NULL DEFAULT -1,
     NumTransazione INT NOT NULL DEFAULT 0,
-    Inizio DATETIME NOT NULL DEFAULT '1900-01-01',
-    Fine DATETIME NOT NULL DEFAULT '1900-01-01',
+    Inizio DATETIME(3) NOT NULL DEFAULT '1900-01-01',
+    Fine DATETIME(3) NOT NULL DEFAULT '1900-01-01',
     Totale DECIMAL(18,4) NOT NULL DEFAULT 0,
+    IDTesseraFid INT NOT NULL DEFAULT -1,
     TimeStampCol DATETIME(3) NOT NULL DEFAULT CURRENT_TIMESTAMP(3) ON UPDATE CURRENT_TIMESTAMP(3),
     KEY (IDPV, IDRegCassa, NumTransazione)
 );
@@ -535,7 +542,7 @@ CREATE TABLE InfoCtrlIncasso_AliquoteIVA (
 );
 
 CREATE VIEW viewInfoCtrlIncasso_AliquoteIVA AS
-SELECT a.IDInfoCtrlIncasso, a.Aliquota, a.Importo, i.IDPV, i.IDRegCassa, i.Data
+SELECT a.Aliquota, a.Importo, i.*
 FROM InfoCtrlIncasso_AliquoteIVA a JOIN InfoCtrlIncasso i ON i.IDInfoCtrlIncasso = a.IDInfoCtrlIncasso;
 
 CREATE TABLE InfoCtrlIncasso_CircuitiCashless (
@@ -546,7 +553,7 @@ CREATE TABLE InfoCtrlIncasso_CircuitiCashless (
 );
 
 CREATE VIEW viewInfoCtrlIncasso_CircuitiCashless AS
-SELECT c.IDInfoCtrlIncasso, c.IDCircuitoCashless, c.Importo, COALESCE(cc.Descrizione, '') AS DescrCircuitoCashless, i.IDPV, i.IDRegCassa, i.Data
+SELECT c.IDCircuitoCashless, c.Importo, COALESCE(cc.Descrizione, '') AS DescrCircuitoCashless, i.*
 FROM InfoCtrlIncasso_CircuitiCashless c
 JOIN InfoCtrlIncasso i ON i.IDInfoCtrlIncasso = c.IDInfoCtrlIncasso
 LEFT JOIN CircuitoCashless cc ON cc.IDCircuitoCashless = c.IDCircuitoCashless;
@@ -554,7 +561,7 @@ LEFT JOIN CircuitoCashless cc ON cc.IDCircuitoCashless = c.IDCircuitoCashless;
 -- Sales invoices (immediate, accompanying, deferred) made from receipts, per store, till of the receipt, day and rate,
 -- beside the cash-control record of that store, till and day.
 CREATE VIEW viewInfoCtrlIncasso_AliquotaIVAFattScontrino AS
-SELECT i.IDInfoCtrlIncasso, f.Aliquota, f.Importo, i.IDPV, i.IDRegCassa, i.Data, f.NumFattMin, f.NumFattMax
+SELECT f.Aliquota, f.Importo, f.NumFattMin, f.NumFattMax, i.*
 FROM InfoCtrlIncasso i
 JOIN (SELECT t.IDPV, s.IDRegCassa, CAST(t.Data AS DATE) AS Data, r.AliquotaIVA AS Aliquota, SUM(r.Imponibile + r.Imposta) AS Importo,
              MIN(t.Numero) AS NumFattMin, MAX(t.Numero) AS NumFattMax
@@ -612,8 +619,6 @@ CREATE TABLE ClienteFatturazione_PagamentoScadenza (
 -- Stand-in for the maker's database: the reports on customer orders (by delivery date) and on fidelity cards (holders' data
 -- stored with AES_ENCRYPT and the pass phrase; spend = receipt totals). Comma lists; an empty Magazzino list means all.
 
-ALTER TABLE DocVendTestata ADD COLUMN IF NOT EXISTS DataConsegna DATETIME DEFAULT '1900-01-01';
-
 CREATE TABLE RepartoProd (
     IDRepartoProd INT AUTO_INCREMENT PRIMARY KEY,
     Codice VARCHAR(20) DEFAULT '',
@@ -650,8 +655,6 @@ CREATE TABLE TesseraFid (
     Codice VARCHAR(30) DEFAULT '' UNIQUE,
     IDClienteFid INT DEFAULT -1
 );
-
-ALTER TABLE Scontrino ADD COLUMN IF NOT EXISTS IDTesseraFid INT NOT NULL DEFAULT -1;
 
 DELIMITER $$
 CREATE PROCEDURE uspRptArticoliOrdinati(DataConsInizio DATE, DataConsFine DATE, IDRepartiProd TEXT)

@@ -54,7 +54,7 @@ Public Class DocumentiAltriTests
         Dim Item As Scontrini.Scontrino = Nothing
         Item.SetDefault()
         Item.CodPV = CodPV : Item.CodRegCassa = "C1" : Item.CodOperatoreRegCassa = "OP1"
-        Item.NumTransazione = NumTransazione : Item.Inizio = #2026-01-10 09:30:00# : Item.Totale = 30
+        Item.NumTransazione = NumTransazione : Item.Inizio = New Date(2026, 1, 10, 9, 30, 0, 250) : Item.Totale = 30
         Return Item
     End Function
 

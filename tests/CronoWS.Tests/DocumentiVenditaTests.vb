@@ -61,9 +61,9 @@ Public Class DocumentiVenditaTests
             Select(Function(r) $"{r("CodAliquotaIVA")} {r("Imponibile"):0.00} {r("Imposta"):0.00}").ToArray()
     End Function
 
-    Private Function Righe34(ID As Long) As String
+    Private Function Righe134(ID As Long) As String
         Dim Righe = Servizio.DocVendRighe_ItemList(Token, Nothing, $"IDDocVendTestata = {ID}", "NumRiga").Rows
-        Return $"{Righe(2)("Descrizione")} {Righe(3)("SiglaUnitaMisura")}"
+        Return $"{Righe(0)("CodArt")} {Righe(2)("Descrizione")} {Righe(3)("SiglaUnitaMisura")}"
     End Function
 
     <Fact>
@@ -180,8 +180,10 @@ Public Class DocumentiVenditaTests
     Public Sub DocVendRighe_AggiungeElencaCopiaERicalcolaIlRiepilogoIVA()
         Ambiente.Esegui("INSERT INTO UnitaMisura (Sigla) SELECT 'PZ' WHERE NOT EXISTS (SELECT 1 FROM UnitaMisura WHERE Sigla = 'PZ')")
         Dim Cliente = NuovoPVECliente("R"), IVA22 = NuovaAliquota("R", 22), IVA10 = NuovaAliquota("Q", 10)
-        Dim ID = NuovoDDT("R", Cliente)
-        Servizio.DocVendRighe_AddItems_Compatibility(Token, ID, {Riga(1, IVA22, 22, 100), Riga(2, IVA10, 10, 50), Riga(3, "", 0, 0, 1, DocVendRiga_Tipo.Descrizione)})
+        Dim ID = NuovoDDT("R", Cliente), Prima = Riga(1, IVA22, 22, 100)
+        Ambiente.Inserisci("INSERT INTO Articolo (Codice) VALUES (@p0)", Codice("R"))
+        Prima.CodArt = Codice("R")
+        Servizio.DocVendRighe_AddItems_Compatibility(Token, ID, {Prima, Riga(2, IVA10, 10, 50), Riga(3, "", 0, 0, 1, DocVendRiga_Tipo.Descrizione)})
         Dim Atteso = {$"{IVA22} 100,00 22,00", $"{IVA10} 50,00 5,00"}
         Assert.Equal(Atteso, Riepilogo(ID))
         Servizio.DocVendRighe_AddItem_Compatibility(Token, ID, Riga(4, IVA22, 22, 50))
@@ -193,13 +195,13 @@ Public Class DocumentiVenditaTests
         Assert.Equal("DocVendRighe", Tabella.TableName)
         Dim Copia = NuovoDDT("R", Cliente)
         Servizio.DocVendRighe_AddItems(Token, Copia, Ambiente.Comprimi(Tabella))
-        Assert.Equal("Riga 3 PZ", Righe34(Copia))
+        Assert.Equal($"{Codice("R")} Riga 3 PZ", Righe134(Copia))
         Assert.Equal(Atteso, Riepilogo(Copia))
 
         Tabella = Ambiente.Tabella(Servizio.DocVendRighe_SimplifiedItemListC(Token, ID))
         Copia = NuovoDDT("R", Cliente)
         Servizio.DocVendRighe_AddSimplifiedItems(Token, Copia, Ambiente.Comprimi(Tabella))
-        Assert.Equal("Riga 3 PZ", Righe34(Copia))
+        Assert.Equal($"{Codice("R")} Riga 3 PZ", Righe134(Copia))
         Assert.Equal(Atteso, Riepilogo(Copia))
     End Sub
 

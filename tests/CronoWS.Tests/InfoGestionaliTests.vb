@@ -38,7 +38,7 @@ Public Class InfoGestionaliTests
     End Sub
 
     Private Function Incassi(IDPV As Integer, InfoAgg As InfoGestionali.InfoCtrlIncassi_InfoAggiuntive) As DataRow
-        Return Ambiente.Tabella(Servizio.InfoControlloIncassi_ItemListC(Token, $"IDPV = {IDPV}", Nothing, InfoAgg)).Rows.Cast(Of DataRow).Single()
+        Return Ambiente.Tabella(Servizio.InfoControlloIncassi_ItemListC(Token, $"IDPV = {IDPV} AND FLInfoVerificate = 1", Nothing, InfoAgg)).Rows.Cast(Of DataRow).Single()
     End Function
 
     Private Function Cassa(Sigla As String, ByRef IDRegCassa As Integer, ByRef IDCC As Integer) As Integer

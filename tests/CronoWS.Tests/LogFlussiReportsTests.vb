@@ -9,10 +9,15 @@ Public Class LogFlussiReportsTests
     ''' <summary>Lo StringID come Reports lo decodifica.</summary>
     Private ReadOnly SID As String
     Private ReadOnly Chiave As String = $"System@{Now:yyyyMMdd}!"
+    Private ReadOnly Documenti As Documenti
+    ''' <summary>Il token di Documenti, da cui arrivano ordini e scontrini.</summary>
+    Private ReadOnly Accesso As String
 
     Public Sub New()
         Ambiente.Prepara()
         SID = Stringhe.Decode(Global.CronoWS.My.MySettings.Default.StringID, "TOKEN_KEY_PLACEHOLDER")
+        Documenti = New Documenti()
+        Accesso = Documenti.Login("guest", "PASSWORD_PLACEHOLDER")
     End Sub
 
     Private Function Nuovo(SQL As String, Codice As String, ParamArray Altri As Object()) As Integer
@@ -23,8 +28,12 @@ Public Class LogFlussiReportsTests
         Return Nuovo("INSERT INTO PuntoVendita (Codice) VALUES (@p0)", Codice)
     End Function
 
-    Private Sub Ordine(Tipo As DocVendTestata_Tipo, Stato As Integer, IDPV As Integer, IDCliente As Integer, Consegna As Date, IDArt As Integer, Quantita As Integer)
-        Dim ID As Integer = Ambiente.Inserisci("INSERT INTO DocVendTestata (CodTipo, CodStato, IDPV, IDClienteFatt, DataConsegna) VALUES (@p0, @p1, @p2, @p3, @p4)", CInt(Tipo), Stato, IDPV, IDCliente, Consegna)
+    ''' <summary>Un documento di una riga, la testata mandata come la manda un client.</summary>
+    Private Sub Ordine(Tipo As DocVendTestata_Tipo, Stato As Integer, CodPV As String, IDCliente As Integer, Consegna As Date, IDArt As Integer, Quantita As Integer)
+        Dim Item As Crono.Doc.DocVendTestate.DocVendTestata = Nothing
+        Item.SetDefault()
+        Item.CodTipo = Tipo : Item.CodStato = Stato : Item.CodPV = $"T8{CodPV}{G}" : Item.IDClienteFatt = IDCliente : Item.Data = Today : Item.DataConsegna = Consegna
+        Dim ID As Long = Documenti.DocVendTestate_AddItem(Accesso, Item, False, False, False, False).ID
         Ambiente.Esegui("INSERT INTO DocVendRighe (IDDocVendTestata, NumRiga, IDArt, Quantita, QtaMisura) VALUES (@p0, 1, @p1, @p2, @p2)", ID, IDArt, Quantita)
     End Sub
 
@@ -89,20 +98,20 @@ Public Class LogFlussiReportsTests
     Public Sub Reports_Magazzino_QuantitaOrdinatePerArticoloPuntoVenditaClienteERepartoNelPeriodo()
         Dim Servizio As New Reports()
         Dim Token As String = Stringhe.Encode(SID, Chiave)
-        Dim A As Integer = PV("A"), B As Integer = PV("B")
+        PV("A") : PV("B")
         Dim Rossi As Integer = Nuovo("INSERT INTO ClienteFatturazione (Codice, RagioneSociale) VALUES (@p0, 'Rossi')", "C1")
         Dim Bianchi As Integer = Nuovo("INSERT INTO ClienteFatturazione (Codice, RagioneSociale) VALUES (@p0, 'Bianchi')", "C2")
         Dim R1 As Integer = Nuovo("INSERT INTO RepartoProd (Codice, Descrizione) VALUES (@p0, 'Forno')", "R1")
         Dim R2 As Integer = Nuovo("INSERT INTO RepartoProd (Codice, Descrizione) VALUES (@p0, 'Pasticceria')", "R2")
         Dim Pane As Integer = Nuovo("INSERT INTO Articolo (Codice, Descrizione, IDRepartoProd) VALUES (@p0, 'Pane', @p1)", "X", R1)
         Dim Torta As Integer = Nuovo("INSERT INTO Articolo (Codice, Descrizione, IDRepartoProd) VALUES (@p0, 'Torta', @p1)", "Y", R2)
-        Ordine(DocVendTestata_Tipo.OrdineCliente, 0, A, Rossi, #2026-03-01 07:00#, Pane, 2)
-        Ordine(DocVendTestata_Tipo.OrdineCliente, 0, A, Rossi, #2026-03-10#, Torta, 1)
-        Ordine(DocVendTestata_Tipo.OrdineCliente, 0, A, Bianchi, #2026-03-12#, Pane, 3)
-        Ordine(DocVendTestata_Tipo.OrdineCliente, 1, B, Rossi, #2026-03-15 18:00#, Pane, 5)
-        Ordine(DocVendTestata_Tipo.OrdineCliente, 0, A, Rossi, #2026-03-16#, Pane, 7)
-        Ordine(DocVendTestata_Tipo.OrdineCliente, 0, A, Rossi, #2026-02-28 23:00#, Pane, 13)
-        Ordine(DocVendTestata_Tipo.DDTVendita, 0, A, Rossi, #2026-03-10#, Pane, 11)
+        Ordine(DocVendTestata_Tipo.OrdineCliente, 0, "A", Rossi, #2026-03-01 07:00#, Pane, 2)
+        Ordine(DocVendTestata_Tipo.OrdineCliente, 0, "A", Rossi, #2026-03-10#, Torta, 1)
+        Ordine(DocVendTestata_Tipo.OrdineCliente, 0, "A", Bianchi, #2026-03-12#, Pane, 3)
+        Ordine(DocVendTestata_Tipo.OrdineCliente, 1, "B", Rossi, #2026-03-15 18:00#, Pane, 5)
+        Ordine(DocVendTestata_Tipo.OrdineCliente, 0, "A", Rossi, #2026-03-16#, Pane, 7)
+        Ordine(DocVendTestata_Tipo.OrdineCliente, 0, "A", Rossi, #2026-02-28 23:00#, Pane, 13)
+        Ordine(DocVendTestata_Tipo.DDTVendita, 0, "A", Rossi, #2026-03-10#, Pane, 11)
         Dim Codici As String() = {$"T8A{G}", $"T8B{G}"}
 
         Assert.Equal({"Forno|Pane|10", "Pasticceria|Torta|1"},
@@ -120,23 +129,26 @@ Public Class LogFlussiReportsTests
         Dim Servizio As New Reports()
         Dim Token As String = Stringhe.Encode(SID, Chiave)
         Dim Frase As String = Stringhe.Encode("Frase8", "TOKEN_KEY_PLACEHOLDER")
-        Dim F As Integer = PV("F"), Esterno As Integer = PV("E")
+        PV("F") : PV("E")
         Dim Raccolta As Integer = Nuovo("INSERT INTO RaccoltaFid (Codice, Descrizione) VALUES (@p0, 'Premi')", "")
         Dim Tessera = Function(Codice As String, Cognome As String)
                           Dim Titolare As Integer = Ambiente.Inserisci("INSERT INTO ClienteFid (Cognome, Nome, Email) VALUES (AES_ENCRYPT(@p0, @p1), AES_ENCRYPT('Anna', @p1), AES_ENCRYPT('a@b.it', @p1))", Cognome, "Frase8")
                           Return Nuovo("INSERT INTO TesseraFid (Codice, IDClienteFid) VALUES (@p0, @p1)", Codice, Titolare)
                       End Function
         Dim Verdi As Integer = Tessera("T1", "Verdi"), Neri As Integer = Tessera("T2", "Neri")
-        Dim Scontrino = Sub(IDTessera As Integer, IDPV As Integer, Inizio As Date, Totale As Integer, Punti As Integer, Stato As Integer)
-                            Dim ID As Integer = Ambiente.Inserisci("INSERT INTO Scontrino (IDPV, Inizio, Totale, IDTesseraFid) VALUES (@p0, @p1, @p2, @p3)", IDPV, Inizio, Totale, IDTessera)
+        Dim Scontrino = Sub(IDTessera As Integer, CodPV As String, Inizio As Date, Totale As Integer, Punti As Integer, Stato As Integer)
+                            Dim Item As Crono.Doc.Scontrini.Scontrino = Nothing
+                            Item.SetDefault()
+                            Item.CodPV = $"T8{CodPV}{G}" : Item.Inizio = Inizio : Item.Totale = Totale : Item.IDTesseraFid = IDTessera
+                            Dim ID As Long = Documenti.Scontrini_AddItem(Accesso, Item)
                             Ambiente.Esegui("INSERT INTO ScontrinoDettaglio (IDScontrino, NumRiga, CodTipo, CodStato, Importo, Punti, IDRaccoltaFid) VALUES (@p0, 1, 1, 1, @p1, @p2, @p3), (@p0, 2, 1, @p4, 1, 9, @p3), (@p0, 3, 1, 1, 1, 20, -1)",
                                             ID, Totale, Punti, Raccolta, Stato)
                         End Sub
-        Scontrino(Verdi, F, #2026-01-10 10:00#, 40, 4, 1)
-        Scontrino(Verdi, F, #2026-02-10 11:00#, 60, 6, 0)
-        Scontrino(Verdi, Esterno, #2026-02-11#, 500, 50, 0)
-        Scontrino(Neri, F, #2026-01-31 19:00#, 100, 10, 0)
-        Scontrino(Neri, F, #2026-02-20#, 30, 3, 0)
+        Scontrino(Verdi, "F", #2026-01-10 10:00#, 40, 4, 1)
+        Scontrino(Verdi, "F", #2026-02-10 11:00#, 60, 6, 0)
+        Scontrino(Verdi, "E", #2026-02-11#, 500, 50, 0)
+        Scontrino(Neri, "F", #2026-01-31 19:00#, 100, 10, 0)
+        Scontrino(Neri, "F", #2026-02-20#, 30, 3, 0)
 
         Assert.Equal({"T8T1|Verdi|13|13", "T8T1|Verdi|6|19", "T8T1|Verdi|50|69"},
                      Righe(Json(Servizio.Fidelity_EstrattoContoTesseraRaccolta(Token, Frase, $"T8T1{G}", Raccolta)), "CodTessera", "Cognome", "Punti", "PuntiProgressivi"))

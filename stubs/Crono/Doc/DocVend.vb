@@ -12,6 +12,7 @@ Namespace Doc
             Public Numero As Long
             Public Suffisso As String
             Public Data As Date
+            Public DataConsegna As Date
             Public CodTipo As DocVendTestata_Tipo
             Public CodStato As DocVendTestata_Stato
             Public IDPV As Integer
@@ -34,7 +35,7 @@ Namespace Doc
             Public TimeStamp As Date
 
             Public Sub SetDefault()
-                ID = -1 : WSID = String.Empty : Numero = 0 : Suffisso = String.Empty : Data = #1900-01-01#
+                ID = -1 : WSID = String.Empty : Numero = 0 : Suffisso = String.Empty : Data = #1900-01-01# : DataConsegna = #1900-01-01#
                 CodTipo = DocVendTestata_Tipo.DDTVendita : CodStato = DocVendTestata_Stato.Nuovo
                 IDPV = -1 : CodPV = String.Empty : IDPVRitiro = -1 : CodPVRitiro = String.Empty
                 IDClienteFatt = -1 : IDClienteFattDest = -1 : IDSchemaPagClienteFatt = -1

@@ -39,7 +39,7 @@ Namespace Doc
         End Sub
     End Class
 
-    ''' <summary>Gli importi per aliquota IVA di un controllo incassi; si leggono dalla vista con IDPV, IDRegCassa e Data del controllo.</summary>
+    ''' <summary>Gli importi per aliquota IVA di un controllo incassi; si leggono dalla vista con le colonne del controllo.</summary>
     Public Class InfoCtrlIncassi_AliquoteIVA
         Inherits Tabella(Of InfoCtrlIncassi_AliquoteIVA.InfoCtrlIncasso_AliquoteIVA, Long)
 
@@ -70,7 +70,7 @@ Namespace Doc
         End Sub
     End Class
 
-    ''' <summary>Gli importi per circuito cashless di un controllo incassi; si leggono dalla vista con IDPV, IDRegCassa e Data del controllo.</summary>
+    ''' <summary>Gli importi per circuito cashless di un controllo incassi; si leggono dalla vista con le colonne del controllo.</summary>
     Public Class InfoCtrlIncassi_CircuitiCashless
         Inherits Tabella(Of InfoCtrlIncassi_CircuitiCashless.InfoCtrlIncasso_CircuitiCashless, Long)
 

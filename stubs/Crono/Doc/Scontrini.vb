@@ -15,11 +15,12 @@ Namespace Doc
             Public Inizio As Date
             Public Fine As Date
             Public Totale As Decimal
+            Public IDTesseraFid As Integer
             Public TimeStamp As Date
 
             Public Sub SetDefault()
                 ID = -1 : IDPV = -1 : CodPV = String.Empty : IDRegCassa = -1 : CodRegCassa = String.Empty : IDOperatoreRegCassa = -1
-                CodOperatoreRegCassa = String.Empty : NumTransazione = 0 : Inizio = #1900-01-01# : Fine = #1900-01-01# : Totale = 0 : TimeStamp = #1900-01-01#
+                CodOperatoreRegCassa = String.Empty : NumTransazione = 0 : Inizio = #1900-01-01# : Fine = #1900-01-01# : Totale = 0 : IDTesseraFid = -1 : TimeStamp = #1900-01-01#
             End Sub
         End Structure
 
