@@ -38,6 +38,8 @@ Public Class Documenti
 
         Try
             Dim Valore As String = Crono.Shared.Stringhe.Decode(Token, _EncodeString)
+            Dim ValoreIeri As String = Crono.Shared.Stringhe.Decode(Token, String.Format("KEY_PLACEHOLDER@{0:yyyyMMdd}!", Now.Date.AddDays(-1)))
+            If Not Valore.StartsWith("#") AndAlso Not _StringID.Equals(Valore) AndAlso ValoreIeri.StartsWith("#") Then Valore = ValoreIeri
             If Valore.StartsWith("#") Then
                 Dim ValoreList As String() = Valore.Split("|"c)
                 If ValoreList.Length = 3 Then
@@ -104,42 +106,48 @@ Public Class Documenti
     End Function
 
     <WebMethod()>
-    Public Function ClientiFatt_Count(Filter As String) As Integer
+    Public Function ClientiFatt_Count(Token As String, Filter As String) As Integer
+        If Not CheckToken(Token) Then Return -1
         Using Anags As Crono.Anag.ClientiFatt = New Crono.Anag.ClientiFatt(My.Settings.DBParams)
             Return Anags.Count(Filter)
         End Using
     End Function
 
     <WebMethod()>
-    Public Function ClientiFatt_GetItemID(Codice As String) As Integer
+    Public Function ClientiFatt_GetItemID(Token As String, Codice As String) As Integer
+        If Not CheckToken(Token) Then Return -1
         Using Anags As Crono.Anag.ClientiFatt = New Crono.Anag.ClientiFatt(My.Settings.DBParams)
             Return Anags.GetItemID(Codice)
         End Using
     End Function
 
     <WebMethod()>
-    Public Function ClientiFatt_GetItemID2(PartitaIVA As String, CodiceFiscale As String) As Integer
+    Public Function ClientiFatt_GetItemID2(Token As String, PartitaIVA As String, CodiceFiscale As String) As Integer
+        If Not CheckToken(Token) Then Return -1
         Using Anags As Crono.Anag.ClientiFatt = New Crono.Anag.ClientiFatt(My.Settings.DBParams)
             Return Anags.GetItemID(PartitaIVA, CodiceFiscale)
         End Using
     End Function
 
     <WebMethod()>
-    Public Function ClientiFatt_GetItemIDs(Filter As String, Sort As String) As Collection(Of Integer)
+    Public Function ClientiFatt_GetItemIDs(Token As String, Filter As String, Sort As String) As Collection(Of Integer)
+        If Not CheckToken(Token) Then Return New Collection(Of Integer)
         Using Anags As Crono.Anag.ClientiFatt = New Crono.Anag.ClientiFatt(My.Settings.DBParams)
             Return Anags.GetItemIDs(Filter, Sort, 0)
         End Using
     End Function
 
     <WebMethod()>
-    Public Function ClientiFatt_GetPageIDs(PageNumber As Integer, MaxPageRows As Integer, Filter As String, Sort As String) As Collection(Of Integer)
+    Public Function ClientiFatt_GetPageIDs(Token As String, PageNumber As Integer, MaxPageRows As Integer, Filter As String, Sort As String) As Collection(Of Integer)
+        If Not CheckToken(Token) Then Return New Collection(Of Integer)
         Using Anags As Crono.Anag.ClientiFatt = New Crono.Anag.ClientiFatt(My.Settings.DBParams)
             Return Anags.GetPageIDs(PageNumber, MaxPageRows, Filter, Sort)
         End Using
     End Function
 
     <WebMethod()>
-    Public Function ClientiFatt_GetPageCount(MaxPageRows As Integer, Filter As String) As Integer
+    Public Function ClientiFatt_GetPageCount(Token As String, MaxPageRows As Integer, Filter As String) As Integer
+        If Not CheckToken(Token) Then Return 0
         Using Anags As Crono.Anag.ClientiFatt = New Crono.Anag.ClientiFatt(My.Settings.DBParams)
             Return Anags.GetPageCount(MaxPageRows, Filter)
         End Using
@@ -169,7 +177,8 @@ Public Class Documenti
     <WebMethod()>
     Public Function ClientiFatt_AddItem(Token As String, Item As Crono.Anag.ClientiFatt.ClienteFatt, CodRequired As Boolean) As ClientiFatt_AddItemResult
         Dim CheckResult As ClientiFatt_CheckItemResult
-        If CheckToken(Token) Then
+        Dim TokenValido As Boolean = CheckToken(Token)
+        If TokenValido Then
             Using Anags As Crono.Anag.ClientiFatt = New Crono.Anag.ClientiFatt(My.Settings.DBParams)
                 CheckResult = Anags.CheckItem(Item, CodRequired, True)
                 If CheckResult = ClientiFatt_CheckItemResult.NoError Then
@@ -185,7 +194,7 @@ Public Class Documenti
             End Using
         End If
 
-        Return New ClientiFatt_AddItemResult With {.ID = Item.ID, .Codice = Item.Codice, .ClientiFatt_CheckItemResult = CheckResult, .Esito = True}
+        Return New ClientiFatt_AddItemResult With {.ID = Item.ID, .Codice = Item.Codice, .ClientiFatt_CheckItemResult = CheckResult, .Esito = TokenValido}
     End Function
 
     <WebMethod()>
@@ -233,7 +242,7 @@ Public Class Documenti
                     Item.FatturaPA_CodTipo = CodTipo
                     Item.FatturaPA_IDNazione = If(String.IsNullOrEmpty(SiglaNazione), -1, Nazioni.GetItemID(SiglaNazione))
                     Item.FatturaPA_Codice = Codice
-                    Item.FatturaPA_IndirizzoPEC = IndirizzoPEC.Trim()
+                    Item.FatturaPA_IndirizzoPEC = If(IndirizzoPEC, String.Empty).Trim()
                     Item.FatturaPA_EsigibilitaIVA = EsigibilitaIVA
                     ClientiFatt.UpdItem(Item)
                 End Using
@@ -274,7 +283,8 @@ Public Class Documenti
 
     <WebMethod()>
     Public Function ClienteFattDest_AddItem(Token As String, Item As Crono.Anag.ClienteFattDestinazioni.ClienteFattDestinazione) As ClienteFattDest_AddItemResult
-        If CheckToken(Token) Then
+        Dim TokenValido As Boolean = CheckToken(Token)
+        If TokenValido Then
             Using Anags As Crono.Anag.ClienteFattDestinazioni = New Crono.Anag.ClienteFattDestinazioni(My.Settings.DBParams)
                 If Item.ID < 0 Then
                     Anags.AddItem(Item)
@@ -284,7 +294,7 @@ Public Class Documenti
             End Using
         End If
 
-        Return New ClienteFattDest_AddItemResult With {.ID = Item.ID, .Codice = Item.Codice, .Esito = True}
+        Return New ClienteFattDest_AddItemResult With {.ID = Item.ID, .Codice = Item.Codice, .Esito = TokenValido}
     End Function
 
     <WebMethod()>
@@ -381,21 +391,24 @@ Public Class Documenti
 #Region "DocVendTestate"
 
     <WebMethod()>
-    Public Function DocVendTestate_GetPageCount(MaxPageRows As Integer, Filter As String) As Integer
+    Public Function DocVendTestate_GetPageCount(Token As String, MaxPageRows As Integer, Filter As String) As Integer
+        If Not CheckToken(Token) Then Return 0
         Using Anags As Crono.Doc.DocVendTestate = New Crono.Doc.DocVendTestate(My.Settings.DBParams)
             Return Anags.GetPageCount(MaxPageRows, Filter)
         End Using
     End Function
 
     <WebMethod()>
-    Public Function DocVendTestate_GetItemIDs(Filter As String, Sort As String) As Collection(Of Long)
+    Public Function DocVendTestate_GetItemIDs(Token As String, Filter As String, Sort As String) As Collection(Of Long)
+        If Not CheckToken(Token) Then Return New Collection(Of Long)
         Using Anags As Crono.Doc.DocVendTestate = New Crono.Doc.DocVendTestate(My.Settings.DBParams)
             Return Anags.GetItemIDs(Filter, Sort)
         End Using
     End Function
 
     <WebMethod()>
-    Public Function DocVendTestate_GetPageIDs(PageNumber As Integer, MaxPageRows As Integer, Filter As String, Sort As String) As Collection(Of Long)
+    Public Function DocVendTestate_GetPageIDs(Token As String, PageNumber As Integer, MaxPageRows As Integer, Filter As String, Sort As String) As Collection(Of Long)
+        If Not CheckToken(Token) Then Return New Collection(Of Long)
         Using Anags As Crono.Doc.DocVendTestate = New Crono.Doc.DocVendTestate(My.Settings.DBParams)
             Return Anags.GetPageIDs(PageNumber, MaxPageRows, Filter, Sort)
         End Using
@@ -510,7 +523,8 @@ Public Class Documenti
         Dim esito As DocVendTestata_CheckItemResult
         Dim esitoTrasmFatturaPA As DocVendTestata_CheckInfoFatturaPAResult
         WriteLog(LevelType.DebugVerboseTrace, LoggerType.LogFile, "DocVendTestate_AddItem.")
-        If CheckToken(Token) Then
+        Dim TokenValido As Boolean = CheckToken(Token)
+        If TokenValido Then
             WriteLog(LevelType.DebugVerboseTrace, LoggerType.LogFile, String.Format("Testata: {0}", JsonConvert.SerializeObject(Item)))
 
             Using PuntiVendita As Crono.Anag.PuntiVendita = New Crono.Anag.PuntiVendita(My.Settings.DBParams)
@@ -574,7 +588,7 @@ Public Class Documenti
         End If
 
         Return New DocVendTestate_AddItemResult With {.ID = Item.ID, .Numero = Item.Numero, .DocVendTestate_CheckItemResult = esito,
-               .DocVendTestate_CheckInfoFatturaPAResult = esitoTrasmFatturaPA, .Esito = True}
+               .DocVendTestate_CheckInfoFatturaPAResult = esitoTrasmFatturaPA, .Esito = TokenValido}
     End Function
 
     <WebMethod()>
@@ -654,7 +668,7 @@ Public Class Documenti
                     Item.Cliente_FatturaPA_CodTipo = CodTipo
                     Item.Cliente_FatturaPA_IDNazione = If(String.IsNullOrEmpty(SiglaNazione), -1, Nazioni.GetItemID(SiglaNazione))
                     Item.Cliente_FatturaPA_Codice = Codice
-                    Item.Cliente_FatturaPA_IndirizzoPEC = IndirizzoPEC.Trim()
+                    Item.Cliente_FatturaPA_IndirizzoPEC = If(IndirizzoPEC, String.Empty).Trim()
                     Item.Cliente_FatturaPA_CodEsigibilitaIVA = EsigibilitaIVA
                     DocVendTestate.UpdItem(Item)
                 End Using
@@ -689,7 +703,7 @@ Public Class Documenti
             Using PuntiVendita As Crono.Anag.PuntiVendita = New Crono.Anag.PuntiVendita(My.Settings.DBParams)
                 Dim IDPv As Integer = PuntiVendita.GetItemID(CodPV)
                 If Not IDPv = -1 And Not IDClienteFatt = -1 Then
-                    Dim base As Long = Long.Parse(Now.ToString("yyyyMMddhhssmmffff"))
+                    Dim base As Long = Long.Parse(Now.ToString("yyyyMMddHHssmmffff"))
                     WSID = String.Format("{0}-{1}-{2}", IDPv, IDClienteFatt, Crono.Shared.Stringhe.Base36Encode(base))
                 End If
             End Using
@@ -1101,7 +1115,8 @@ Public Class Documenti
     <WebMethod()>
     Public Function DocTrasfMerciTestate_AddItem(Token As String, Item As Crono.Doc.DocTrasfMerciTestate.DocTrasfMerciTestata) As DocTrasfMerciTestate_AddItemResult
         Dim esito As DocTrasfMerciTestate_CheckItemResult
-        If CheckToken(Token) Then
+        Dim TokenValido As Boolean = CheckToken(Token)
+        If TokenValido Then
             If Item.IDPVSorg = -1 OrElse Item.IDPVDest = -1 Then
                 Using PuntiVendita As Crono.Anag.PuntiVendita = New Crono.Anag.PuntiVendita(My.Settings.DBParams)
                     If Item.IDPVSorg = -1 Then
@@ -1136,7 +1151,7 @@ Public Class Documenti
             End Using
         End If
 
-        Return New DocTrasfMerciTestate_AddItemResult With {.ID = Item.ID, .Numero = Item.Numero, .DocTrasfMerciTestate_CheckItemResult = esito, .Esito = True}
+        Return New DocTrasfMerciTestate_AddItemResult With {.ID = Item.ID, .Numero = Item.Numero, .DocTrasfMerciTestate_CheckItemResult = esito, .Esito = TokenValido}
     End Function
 
     <WebMethod()>
@@ -1150,14 +1165,16 @@ Public Class Documenti
     End Sub
 
     <WebMethod()>
-    Public Function DocTrasfMerciTestate_GetPageCount(MaxPageRows As Integer, Filter As String) As Integer
+    Public Function DocTrasfMerciTestate_GetPageCount(Token As String, MaxPageRows As Integer, Filter As String) As Integer
+        If Not CheckToken(Token) Then Return 0
         Using Anags As Crono.Doc.DocTrasfMerciTestate = New Crono.Doc.DocTrasfMerciTestate(My.Settings.DBParams)
             Return Anags.GetPageCount(MaxPageRows, Filter)
         End Using
     End Function
 
     <WebMethod()>
-    Public Function DocTrasfMerciTestate_GetPageIDs(PageNumber As Integer, MaxPageRows As Integer, Filter As String, Sort As String) As Collection(Of Long)
+    Public Function DocTrasfMerciTestate_GetPageIDs(Token As String, PageNumber As Integer, MaxPageRows As Integer, Filter As String, Sort As String) As Collection(Of Long)
+        If Not CheckToken(Token) Then Return New Collection(Of Long)
         Using Anags As Crono.Doc.DocTrasfMerciTestate = New Crono.Doc.DocTrasfMerciTestate(My.Settings.DBParams)
             Return Anags.GetPageIDs(PageNumber, MaxPageRows, Filter, Sort)
         End Using
@@ -1227,7 +1244,7 @@ Public Class Documenti
                 Dim IDPVOrig As Integer = PuntiVendita.GetItemID(CodPVSorg)
                 Dim IDPVDest As Integer = PuntiVendita.GetItemID(CodPVDest)
                 If Not IDPVOrig = -1 And Not IDPVDest = -1 Then
-                    Dim base As Long = Long.Parse(Now.ToString("yyyyMMddhhssmmffff"))
+                    Dim base As Long = Long.Parse(Now.ToString("yyyyMMddHHssmmffff"))
                     WSID = String.Format("{0}-{1}-{2}", IDPVOrig, IDPVDest, Crono.Shared.Stringhe.Base36Encode(base))
                 End If
             End Using
@@ -1442,7 +1459,7 @@ Public Class Documenti
         Dim SQLFilter As String = String.Format("{0} IN ({1}) AND {2} = 1 AND {3} <> 0", "CodTipo", String.Join(",", ListTipoVendite), "CodStato", "Importo")
         Dim ImportoTotale As Object = Righe.Compute(String.Format("SUM({0})", "Importo"), SQLFilter)
 
-        If Not IsDBNull(ImportoTotale) Then
+        If Not IsDBNull(ImportoTotale) AndAlso Not CType(ImportoTotale, Decimal) = 0 Then
             Dim ImportoTotaleDbl As Decimal = CType(ImportoTotale, Decimal)
             Dim ImportoSconto As Decimal
             Dim ImportoDistribuito As Decimal = 0

@@ -308,7 +308,7 @@ Public Class InfoGestionali
             Using SQL As SqlConnection = MSSQL.OpenDBConn(My.Settings.DBParams, 400, 120)
                 If String.IsNullOrEmpty(Sort) Then Sort = NameOf(Articolo.Descrizione)
                 Dim cmd As String = $"SELECT {NameOf(Articolo.IDArt)}, ROW_NUMBER() OVER (ORDER BY {Sort}) AS RowNum FROM {NameOf(Articolo)}"
-                If Not String.IsNullOrEmpty(Filter) Then cmd &= $" WHERE {Filter}"
+                If Not String.IsNullOrEmpty(Filter) Then cmd &= $" WHERE ({Filter})"
                 cmd &= If(cmd.Contains("WHERE"), " AND ", " WHERE ")
                 cmd &= $"{NameOf(Articolo.IDArt)} IN (SELECT {NameOf(ArticoloPuntoVendita.IDArt)} FROM viewArticolo_PuntoVendita_Contatori " &
                        $"WHERE {NameOf(ArticoloPuntoVendita.IDPV)} IN ({String.Join(",", IDsPV)}) " &

@@ -104,10 +104,10 @@ Public Class DocumentiAltriTests
         Dim Elenco As DataTable = Ambiente.Tabella(Servizio.DocTrasfMerciTestate_ItemListC(Token, {"IDDocTrasfMerciTestata"}, Filtro, "Numero DESC"))
         Assert.Equal("DocTrasfMerciTestata", Elenco.TableName)
         Assert.Equal({B.ID, A.ID}, Elenco.Rows.Cast(Of DataRow).Select(Function(r) CLng(r(0))))
-        Assert.Equal(2, Servizio.DocTrasfMerciTestate_GetPageCount(1, Filtro))
-        Assert.Equal({B.ID}, Servizio.DocTrasfMerciTestate_GetPageIDs(2, 1, Filtro, "Numero"))
+        Assert.Equal(2, Servizio.DocTrasfMerciTestate_GetPageCount(Token, 1, Filtro))
+        Assert.Equal({B.ID}, Servizio.DocTrasfMerciTestate_GetPageIDs(Token, 2, 1, Filtro, "Numero"))
         Servizio.DocTrasfMerciTestate_DelItem(Token, B.ID)
-        Assert.Equal({A.ID}, Servizio.DocTrasfMerciTestate_GetPageIDs(1, 5, Filtro, Nothing))
+        Assert.Equal({A.ID}, Servizio.DocTrasfMerciTestate_GetPageIDs(Token, 1, 5, Filtro, Nothing))
     End Sub
 
     <Fact>

@@ -28,6 +28,9 @@ Public Class DocumentiTests
         Assert.NotNull(Servizio.ClientiFatt_ItemListC(Token, Nothing, Nothing, Nothing))
         Assert.Null(Servizio.Login("GUEST", "sbagliata"))
         Assert.Null(Servizio.ClientiFatt_ItemListC("inventato", Nothing, Nothing, Nothing))
+        Assert.Equal({-1, 0}, {Servizio.ClientiFatt_Count("inventato", Nothing), Servizio.ClientiFatt_GetPageCount("inventato", 1, Nothing)})
+        Assert.Empty(Servizio.ClientiFatt_GetItemIDs("inventato", Nothing, Nothing))
+        Assert.False(Servizio.ClientiFatt_AddItem("inventato", NuovoCliente("T3X" & Ambiente.Giro, "Nessuno", "55555" & Ambiente.Giro), True).Esito)
         Dim Scaduto As String = Crono.Shared.Stringhe.Encode($"#|{Now.AddMinutes(-1):yyyyMMddHHmm}|{Ambiente.StringID}", $"KEY_PLACEHOLDER@{Now:yyyyMMdd}!")
         Assert.Null(Servizio.ClientiFatt_ItemListC(Scaduto, Nothing, Nothing, Nothing))
     End Sub
@@ -39,19 +42,19 @@ Public Class DocumentiTests
         Assert.Equal(ClientiFatt_CheckItemResult.NoError, B.ClientiFatt_CheckItemResult)
         Assert.False(String.IsNullOrEmpty(B.Codice))
 
-        Assert.Equal(A.ID, Servizio.ClientiFatt_GetItemID("T3A" & Ambiente.Giro))
-        Assert.Equal(B.ID, Servizio.ClientiFatt_GetItemID(B.Codice))
-        Assert.Equal(A.ID, Servizio.ClientiFatt_GetItemID2("01234" & Ambiente.Giro, String.Empty))
+        Assert.Equal(A.ID, Servizio.ClientiFatt_GetItemID(Token, "T3A" & Ambiente.Giro))
+        Assert.Equal(B.ID, Servizio.ClientiFatt_GetItemID(Token, B.Codice))
+        Assert.Equal(A.ID, Servizio.ClientiFatt_GetItemID2(Token, "01234" & Ambiente.Giro, String.Empty))
 
         Dim Filtro As String = $"IDClienteFatt IN ({A.ID}, {B.ID})"
         Assert.Equal("Alfa Srl", Servizio.ClientiFatt_ItemList(Token, Nothing, $"Codice = 'T3A{Ambiente.Giro}'", Nothing).Rows(0)("RagioneSociale"))
         Dim Elenco As DataTable = Ambiente.Tabella(Servizio.ClientiFatt_ItemListC(Token, {"IDClienteFatt", "RagioneSociale"}, Filtro, "RagioneSociale DESC"))
         Assert.Equal("ClienteFatturazione", Elenco.TableName)
         Assert.Equal({"Beta Spa", "Alfa Srl"}, Elenco.Rows.Cast(Of DataRow).Select(Function(r) r("RagioneSociale").ToString()))
-        Assert.Equal(2, Servizio.ClientiFatt_Count(Filtro))
-        Assert.Equal({A.ID, B.ID}, Servizio.ClientiFatt_GetItemIDs(Filtro, "IDClienteFatt"))
-        Assert.Equal({B.ID}, Servizio.ClientiFatt_GetPageIDs(2, 1, Filtro, "IDClienteFatt"))
-        Assert.Equal(2, Servizio.ClientiFatt_GetPageCount(1, Filtro))
+        Assert.Equal(2, Servizio.ClientiFatt_Count(Token, Filtro))
+        Assert.Equal({A.ID, B.ID}, Servizio.ClientiFatt_GetItemIDs(Token, Filtro, "IDClienteFatt"))
+        Assert.Equal({B.ID}, Servizio.ClientiFatt_GetPageIDs(Token, 2, 1, Filtro, "IDClienteFatt"))
+        Assert.Equal(2, Servizio.ClientiFatt_GetPageCount(Token, 1, Filtro))
 
         Dim Item As ClientiFatt.ClienteFatt = Servizio.ClientiFatt_GetItem(Token, A.ID)
         Assert.Equal("01234" & Ambiente.Giro, Item.PartitaIVA)
@@ -64,8 +67,8 @@ Public Class DocumentiTests
         Assert.Equal(-1, Doppio.ID)
 
         Servizio.ClientiFatt_DelItem(Token, B.ID)
-        Assert.Equal(-1, Servizio.ClientiFatt_GetItemID(B.Codice))
-        Assert.Equal(1, Servizio.ClientiFatt_Count(Filtro))
+        Assert.Equal(-1, Servizio.ClientiFatt_GetItemID(Token, B.Codice))
+        Assert.Equal(1, Servizio.ClientiFatt_Count(Token, Filtro))
     End Sub
 
 End Class

@@ -80,6 +80,8 @@ Public Class DocumentiVenditaTests
         Item = Servizio.ClientiFatt_GetItem(Token, ID)
         Assert.Equal($"Azienda {IDNazione} ABC1234 pec@esempio.it SplitPayment",
                      $"{Item.FatturaPA_CodTipo} {Item.FatturaPA_IDNazione} {Item.FatturaPA_Codice} {Item.FatturaPA_IndirizzoPEC} {Item.FatturaPA_EsigibilitaIVA}")
+        Servizio.ClientiFatt_SaveInfoFatturaPA(Token, ID, ClienteFatt_FatturaPA_Tipo.Azienda, "IT", "ABC1234", Nothing, ClienteFatt_FatturaPA_EsigibilitaIVA.SplitPayment)
+        Assert.Equal(String.Empty, Servizio.ClientiFatt_GetItem(Token, ID).FatturaPA_IndirizzoPEC)
 
         Assert.Equal(ID, Servizio.ClientiFatt_FatturaPA_QRCode_GetInfo(Token, $"{{""piva"":""{Codice("C")}""}}"))
         Assert.Equal(-1, Servizio.ClientiFatt_FatturaPA_QRCode_GetInfo(Token, "T5-nessuno"))
@@ -138,9 +140,11 @@ Public Class DocumentiVenditaTests
         Dim Elenco = Ambiente.Tabella(Servizio.DocVendTestate_ItemListC(Token, {"IDDocVendTestata", "Numero"}, Filtro, Nothing))
         Assert.Equal("DocVendTestata 2", $"{Elenco.TableName} {Elenco.Rows.Find(B.ID)("Numero")}")
         Assert.Equal(2, Servizio.DocVendTestate_Count(Token, Filtro))
-        Assert.Equal({A.ID, B.ID}, Servizio.DocVendTestate_GetItemIDs(Filtro, "Numero"))
-        Assert.Equal({B.ID}, Servizio.DocVendTestate_GetPageIDs(2, 1, Filtro, "Numero"))
-        Assert.Equal(2, Servizio.DocVendTestate_GetPageCount(1, Filtro))
+        Assert.Equal({A.ID, B.ID}, Servizio.DocVendTestate_GetItemIDs(Token, Filtro, "Numero"))
+        Assert.Equal({B.ID}, Servizio.DocVendTestate_GetPageIDs(Token, 2, 1, Filtro, "Numero"))
+        Assert.Equal(2, Servizio.DocVendTestate_GetPageCount(Token, 1, Filtro))
+        Assert.Empty(Servizio.DocVendTestate_GetItemIDs("inventato", Filtro, Nothing))
+        Assert.False(Servizio.DocVendTestate_AddItem("inventato", Testata("A", Cliente), False, False, False, False).Esito)
 
         Servizio.DocVendTestate_SetItemStato(Token, {A.ID, B.ID}, DocVendTestata_Stato.Evaso)
         Assert.Equal(DocVendTestata_Stato.Evaso, Servizio.DocVendTestate_GetItemStato(Token, B.ID))
@@ -150,9 +154,11 @@ Public Class DocumentiVenditaTests
         Assert.Equal("Privato -1 XYZ9876 a@b.it Differita Evaso", $"{Item.Cliente_FatturaPA_CodTipo} {Item.Cliente_FatturaPA_IDNazione} {Item.Cliente_FatturaPA_Codice} " &
                      $"{Item.Cliente_FatturaPA_IndirizzoPEC} {Item.Cliente_FatturaPA_CodEsigibilitaIVA} {Item.CodStato}")
         Assert.Equal(1, Servizio.DocVendTestate_ItemList(Token, {"FatturaPA_CodStato"}, $"IDDocVendTestata = {A.ID}", Nothing).Rows(0)(0))
+        Servizio.DocVendTestate_SaveInfoFatturaPA(Token, A.ID, ClienteFatt_FatturaPA_Tipo.Privato, String.Empty, "XYZ9876", Nothing, ClienteFatt_FatturaPA_EsigibilitaIVA.Differita)
+        Assert.Equal(String.Empty, Servizio.DocVendTestate_GetItem(Token, A.ID).Cliente_FatturaPA_IndirizzoPEC)
 
         Servizio.DocVendTestate_DelItem(Token, A.ID)
-        Assert.Equal({B.ID}, Servizio.DocVendTestate_GetItemIDs(Filtro, Nothing))
+        Assert.Equal({B.ID}, Servizio.DocVendTestate_GetItemIDs(Token, Filtro, Nothing))
     End Sub
 
     <Fact>

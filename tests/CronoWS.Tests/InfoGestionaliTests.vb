@@ -105,6 +105,8 @@ Public Class InfoGestionaliTests
         Pagina = Json(Servizio.ArticoliGiacenze_ItemListC(Token, New Collection(Of Integer) From {PV(1)}, Filtro, Nothing, 1, 5))
         Assert.Equal({"B", "C"}, Pagina.Rows.Cast(Of DataRow).Select(Function(r) r("Descrizione").ToString()))
         Assert.False(Pagina.Columns.Contains("QtaGiacenzaPV2"))
+        Pagina = Json(Servizio.ArticoliGiacenze_ItemListC(Token, PV, $"Codice = 'T7G{G}D' OR Codice = 'T7G{G}A'", Nothing, 1, 5))
+        Assert.Equal({"A"}, Pagina.Rows.Cast(Of DataRow).Select(Function(r) r("Descrizione").ToString()))
 
         Servizio.ArticoliGiacenze_SetArtPreferito(Token, Art(1), True)
         Assert.Equal({False, True}, Ambiente.Esegui("SELECT FLArtGiacPV_Preferito FROM Articolo WHERE IDArt IN (@p0, @p1) ORDER BY IDArt", Art(0), Art(1)).Rows.Cast(Of DataRow).Select(Function(r) CBool(r(0))))
