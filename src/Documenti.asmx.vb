@@ -535,22 +535,16 @@ Public Class Documenti
                 Select Case Item.CodTipo
                     Case DocVendTestata_Tipo.DDTVendita
                         Suffisso = PuntiVendita.GetSuffissoDDT(Item.IDPV)
-                        Exit Select
                     Case DocVendTestata_Tipo.FatturaAccompagnatoria
                         Suffisso = PuntiVendita.GetSuffissoFattAcc(Item.IDPV)
-                        Exit Select
                     Case DocVendTestata_Tipo.FatturaDifferita
                         Suffisso = PuntiVendita.GetSuffissoFattDiff(Item.IDPV)
-                        Exit Select
                     Case DocVendTestata_Tipo.NotaCredito
                         Suffisso = PuntiVendita.GetSuffissoNotaCredito(Item.IDPV)
-                        Exit Select
                     Case DocVendTestata_Tipo.ResoMerce
                         Suffisso = PuntiVendita.GetSuffissoResoMerce(Item.IDPV)
-                        Exit Select
                     Case DocVendTestata_Tipo.Preventivo
                         Suffisso = PuntiVendita.GetSuffissoPreventivo(Item.IDPV)
-                        Exit Select
                     Case Else
                         Suffisso = String.Empty
                 End Select
@@ -796,12 +790,8 @@ Public Class Documenti
                 Dim Riga As Crono.Doc.DocVendRighe.DocVendRiga = Nothing
                 Dim IDUnitaMisuraDefault As Integer = UnitaMisura.GetDefaultItemID()
 
-                Dim ImportRows As DataRow()
-                ImportRows = Tabella.Select(String.Format("{0} <> {1:D}", "CodTipo", DocVendRiga_Tipo.Cassa), "NumRiga")
-                Dim Righe_i As Integer
-                Dim RigheUB As Integer = ImportRows.GetUpperBound(0)
-                For Righe_i = 0 To RigheUB
-                    Dim row As DataRow = ImportRows(Righe_i)
+                Dim ImportRows As DataRow() = Tabella.Select(String.Format("{0} <> {1:D}", "CodTipo", DocVendRiga_Tipo.Cassa), "NumRiga")
+                For Each row As DataRow In ImportRows
                     If row("FLValida") Then
 
                         Riga.SetDefault()
@@ -855,7 +845,7 @@ Public Class Documenti
 
                         Call DocVendRighe.AddItem(Riga)
                     End If
-                Next Righe_i
+                Next row
             End Using
 
             Call SaveDocVendRiepilogoIVA(IDDocVendTestata)
@@ -1397,11 +1387,7 @@ Public Class Documenti
                   RepartiCassa As Crono.Anag.RepartiCassa = New Crono.Anag.RepartiCassa(My.Settings.DBParams)
                 Dim Riga As Crono.Doc.ScontriniDettaglio.ScontrinoDettaglio = Nothing
 
-                Dim Righe_i As Integer
-                Dim RigheUB As Integer = Tabella.Rows.Count - 1
-                For Righe_i = 0 To RigheUB
-                    Dim row As DataRow = Tabella.Rows(Righe_i)
-
+                For Each row As DataRow In Tabella.Rows
                     Riga.SetDefault()
                     Riga.IDScontrino = CType(row("IDScontrino"), Long)
                     Riga.NumRiga = CType(row("NumRiga"), Integer)
@@ -1432,7 +1418,7 @@ Public Class Documenti
                     Riga.InfoDC = row("InfoDC").ToString
 
                     Call ScontriniDettaglio.AddItem(Riga)
-                Next Righe_i
+                Next row
             End Using
         End If
     End Sub
@@ -1440,12 +1426,10 @@ Public Class Documenti
     Private Sub ComputeReceiptDiscount(ByRef Righe As DataTable)
         Dim Filter As String = String.Format("{0} = {1:D}", "CodTipo", ScontrinoDettaglio_Tipo.Sconto)
         Dim Rows As DataRow() = Righe.Select(Filter, "NumRiga")
-        Dim Row As DataRow
-        For Righe_i As Integer = 0 To Rows.GetUpperBound(0)
-            Row = Rows(Righe_i)
+        For Each Row As DataRow In Rows
             ComputeReceiptDiscount(Row, Righe)
             Righe.Rows.Remove(Row)
-        Next Righe_i
+        Next Row
     End Sub
 
     Private Sub ComputeReceiptDiscount(RigaSconto As DataRow, ByRef Righe As DataTable)
