@@ -1068,15 +1068,15 @@ Public Class Documenti
         Return Compressor.CompressDataTable(Tabella)
     End Function
 
+    ''' <summary>
+    ''' Imposta la quantita evasa e se è evasa o meno 
+    ''' </summary>
+    ''' <param name="Token">token</param>
+    ''' <param name="IDDocVendTestata">riferimento alla testata</param>
+    ''' <param name="NumRiga">riferimento alla riga</param>
+    ''' <param name="QuantitaEvasa">Articoli evasi</param>
+    ''' <param name="FLEvaso">Evaso "si"/"no"</param>
     <WebMethod()> Public Sub OrdiniClienteEvasioneArt_UpdItem(Token As String, IDDocVendTestata As Long, NumRiga As Integer, QuantitaEvasa As Integer, QtaMisuraEvasa As Double, FLEvaso As Boolean)
-        ''' <summary>
-        ''' Imposta la quantita evasa e se è evasa o meno 
-        ''' </summary>
-        ''' <param name="Token">token</param>
-        ''' <param name="IDDocVendTestata">riferimento alla testata</param>
-        ''' <param name="NumRiga">riferimento alla riga</param>
-        ''' <param name="QuantitaEvasa">Articoli evasi</param>
-        ''' <param name="FLEvaso">Evaso "si"/"no"</param>
         If CheckToken(Token) Then
             Using Anags As Crono.Doc.OrdiniClienteEvasioneArt = New Crono.Doc.OrdiniClienteEvasioneArt(My.Settings.DBParams)
                 Call Anags.UpdItem(IDDocVendTestata, NumRiga, QuantitaEvasa, QtaMisuraEvasa, FLEvaso)
@@ -1120,7 +1120,7 @@ Public Class Documenti
 
             Using DocTrasfMerciTestate As Crono.Doc.DocTrasfMerciTestate = New Crono.Doc.DocTrasfMerciTestate(My.Settings.DBParams)
                 esito = DocTrasfMerciTestate.CheckItem(Item)
-                If esito = 0 Then
+                If esito = DocTrasfMerciTestate_CheckItemResult.NoError Then
                     If Item.ID = -1 AndAlso (Not String.IsNullOrEmpty(Item.WSID)) Then
                         Item.ID = DocTrasfMerciTestate.GetItemID(Item.WSID)
                         If Not Item.ID = -1 Then
@@ -1444,7 +1444,7 @@ Public Class Documenti
         Dim ImportoTotale As Object = Righe.Compute(String.Format("SUM({0})", "Importo"), SQLFilter)
 
         If Not IsDBNull(ImportoTotale) AndAlso Not CType(ImportoTotale, Decimal) = 0 Then
-            Dim ImportoTotaleDbl As Decimal = CType(ImportoTotale, Decimal)
+            Dim ImportoTotaleDec As Decimal = CType(ImportoTotale, Decimal)
             Dim ImportoSconto As Decimal
             Dim ImportoDistribuito As Decimal = 0
             Dim SumPercImportiLibero As Decimal
@@ -1454,7 +1454,7 @@ Public Class Documenti
 
             Dim RowFilter() As DataRow = Righe.Select(SQLFilter, "NumRiga")
             For Each row As DataRow In RowFilter
-                SumPercImportiLibero = CType(row("Importo"), Decimal) / ImportoTotaleDbl
+                SumPercImportiLibero = CType(row("Importo"), Decimal) / ImportoTotaleDec
 
                 Dim ImportoSpezzato As Decimal = Math.Round(ImportoSconto * SumPercImportiLibero, 4, MidpointRounding.AwayFromZero)
 
