@@ -101,11 +101,11 @@ Public Class InfoGestionali
                 End Using
 
                 '******************************************
-                ' Recupera IVA dettaglio per tutti gli Info Incassi
-                Dim IVA_Dett2 As DataTable = Nothing
+                ' Recupera IVA fatturata da scontrino per tutti gli Info Incassi
+                Dim FAIVA_Dett As DataTable = Nothing
                 If AddFatturato Then
-                    Using IVA_InfoCtrlIncassi2 As New InfoCtrlIncassi_AliquotaIVAFattScontrino(My.Settings.DBParams)
-                        IVA_Dett2 = IVA_InfoCtrlIncassi2.ItemList(Nothing, Filter, Nothing, Nothing, Nothing)
+                    Using FAIVA_InfoCtrlIncassi As New InfoCtrlIncassi_AliquotaIVAFattScontrino(My.Settings.DBParams)
+                        FAIVA_Dett = FAIVA_InfoCtrlIncassi.ItemList(Nothing, Filter, Nothing, Nothing, Nothing)
                     End Using
                 End If
 
@@ -133,7 +133,7 @@ Public Class InfoGestionali
                         End If
                         If col.ColumnName.StartsWith("FAIVA") Then
                             AliqIVA = Decimal.Parse(col.ColumnName.Remove(0, 5), System.Globalization.CultureInfo.InvariantCulture)
-                            Dim dr As DataRow = IVA_Dett2.Rows.Find({IDInfoCtrlIncasso, AliqIVA})
+                            Dim dr As DataRow = FAIVA_Dett.Rows.Find({IDInfoCtrlIncasso, AliqIVA})
                             If dr IsNot Nothing Then
                                 r(col.ColumnName) = dr("Importo")
                             End If
@@ -147,14 +147,12 @@ Public Class InfoGestionali
                         End If
                         If AddFatturato Then
                             If IDRegCassa <> -1 AndAlso col.ColumnName.Equals("NumFattMin") Then
-                                Dim expr2 As String = $"{NameOf(IDPV)} = {IDPV} AND {NameOf(IDRegCassa)} = {IDRegCassa} AND Data = '{DTData:dd/MM/yyyy}'"
-                                Dim obj As Object = IVA_Dett2.Compute("MIN(NumFattMin)", expr2)
-                                r(col.ColumnName) = obj
+                                Dim expr As String = $"{NameOf(IDPV)} = {IDPV} AND {NameOf(IDRegCassa)} = {IDRegCassa} AND Data = '{DTData:dd/MM/yyyy}'"
+                                r(col.ColumnName) = FAIVA_Dett.Compute("MIN(NumFattMin)", expr)
                             End If
                             If IDRegCassa <> -1 AndAlso col.ColumnName.Equals("NumFattMax") Then
-                                Dim expr2 As String = $"{NameOf(IDPV)} = {IDPV} AND {NameOf(IDRegCassa)} = {IDRegCassa} AND Data = '{DTData:dd/MM/yyyy}'"
-                                Dim obj As Object = IVA_Dett2.Compute("MAX(NumFattMax)", expr2)
-                                r(col.ColumnName) = obj
+                                Dim expr As String = $"{NameOf(IDPV)} = {IDPV} AND {NameOf(IDRegCassa)} = {IDRegCassa} AND Data = '{DTData:dd/MM/yyyy}'"
+                                r(col.ColumnName) = FAIVA_Dett.Compute("MAX(NumFattMax)", expr)
                             End If
                         End If
                     Next
@@ -287,11 +285,9 @@ Public Class InfoGestionali
             If Count > 0 Then
                 Dim Pages As Integer = Count \ MaxPageRows
                 If (Count Mod MaxPageRows) = 0 Then
-                    ArticoliGiacenze_GetPageCount = Pages
-                    Exit Function
+                    Return Pages
                 Else
-                    ArticoliGiacenze_GetPageCount = Pages + 1
-                    Exit Function
+                    Return Pages + 1
                 End If
             Else
                 Return 0
@@ -317,14 +313,14 @@ Public Class InfoGestionali
                 Dim maxR As Integer = minR + MaxPageRows - 1
                 cmd = $"WITH tmp AS ({cmd}) SELECT {NameOf(Articolo.IDArt)} FROM tmp WHERE RowNum BETWEEN {minR} AND {maxR} ORDER BY RowNum"
 
-                Dim CodiciArts As New Collection(Of Integer)
+                Dim IDArts As New Collection(Of Integer)
                 Using r As SqlDataReader = MSSQL.ExecuteReader(cmd, SQL, CommandBehavior.SingleResult, 360)
                     While r.Read
-                        CodiciArts.Add(r(NameOf(Articolo.IDArt)))
+                        IDArts.Add(r(NameOf(Articolo.IDArt)))
                     End While
                 End Using
 
-                Dim SQLSP As New MSSqlServer.SqlDBStoredProc($"uspArticoliGiacenzePuntiVenditaWS", Nothing, Nothing)
+                Dim SQLSP As New MSSqlServer.SqlDBStoredProc("uspArticoliGiacenzePuntiVenditaWS", Nothing, Nothing)
                 SQLSP.ParamNames = {"@IDPV1", "@IDPV2", "@IDPV3", "@IDPV4", "@IDPV5",
                                 "@IDPV6", "@IDPV7", "@IDPV8", "@IDPV9", "@IDPV10",
                                 "@IDPV11", "@IDPV12", "@IDPV13", "@IDPV14", "@IDPV15",
@@ -362,7 +358,7 @@ Public Class InfoGestionali
                                  If(IDsPV.Count >= 28, IDsPV(27), -1),
                                  If(IDsPV.Count >= 29, IDsPV(28), -1),
                                  If(IDsPV.Count >= 30, IDsPV(29), -1),
-                              String.Join(",", CodiciArts)}
+                              String.Join(",", IDArts)}
 
                 dt = MSSQL.GetDataTable(SQLSP, SQL, "ArtsGiacenzePivot", Nothing, True, Nothing)
             End Using
@@ -645,7 +641,7 @@ Public Class InfoGestionali
         If CheckToken(Token) Then
             Dim MSSQL As New MSSqlServer()
             Using SQL As SqlConnection = MSSQL.OpenDBConn(My.Settings.DBParams, 400, 120)
-                dt = MSSQL.GetDataTable($"{Stringhe.Decode(Param1, $"<TOKEN_KEY>@{Now.Date:yyyyMMdd}!")}", SQL, Param2, Param3, Param4)
+                dt = MSSQL.GetDataTable(Stringhe.Decode(Param1, $"<TOKEN_KEY>@{Now.Date:yyyyMMdd}!"), SQL, Param2, Param3, Param4)
             End Using
             MSSQL = Nothing
         End If
