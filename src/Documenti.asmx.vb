@@ -766,11 +766,11 @@ Public Class Documenti
             SqlCmd.ParamNames = New String() {"@IDDocVendTestata"}
             SqlCmd.ParamValues = New Object() {IDDocVendTestata}
 
-            Dim SqlConn As Crono.DB.SqlServer.MSSqlServer = New Crono.DB.SqlServer.MSSqlServer()
-            Using Conn As SqlClient.SqlConnection = SqlConn.OpenDBConn(My.Settings.DBParams, 400, 120)
-                Tabella = SqlConn.GetDataTable(SqlCmd, Conn, "DocVendRows", "NumRiga", True, Nothing)
+            Dim MSSQL As Crono.DB.SqlServer.MSSqlServer = New Crono.DB.SqlServer.MSSqlServer()
+            Using Conn As SqlClient.SqlConnection = MSSQL.OpenDBConn(My.Settings.DBParams, 400, 120)
+                Tabella = MSSQL.GetDataTable(SqlCmd, Conn, "DocVendRows", "NumRiga", True, Nothing)
             End Using
-            SqlConn = Nothing
+            MSSQL = Nothing
         End If
 
         Dim Compressor As Crono.Shared.SevenZipCompress = New Crono.Shared.SevenZipCompress()
@@ -1706,11 +1706,11 @@ Public Class Documenti
         Dim Tabella As DataTable = Nothing
 
         If CheckToken(Token) Then
-            Dim SqlConn As Crono.DB.SqlServer.MSSqlServer = New Crono.DB.SqlServer.MSSqlServer()
-            Using sqlC As SqlClient.SqlConnection = SqlConn.OpenDBConn(My.Settings.DBParams, 400, 120)
-                Tabella = SqlConn.GetDataTable(Param1, sqlC, Param2, Param3, Param4)
+            Dim MSSQL As Crono.DB.SqlServer.MSSqlServer = New Crono.DB.SqlServer.MSSqlServer()
+            Using Conn As SqlClient.SqlConnection = MSSQL.OpenDBConn(My.Settings.DBParams, 400, 120)
+                Tabella = MSSQL.GetDataTable(Param1, Conn, Param2, Param3, Param4)
             End Using
-            SqlConn = Nothing
+            MSSQL = Nothing
         End If
 
         Dim Compressor As Crono.Shared.SevenZipCompress = New Crono.Shared.SevenZipCompress()
