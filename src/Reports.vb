@@ -103,10 +103,10 @@ Public Class Reports
         Dim ris As Byte() = Nothing
 
         If CheckToken(Token) = True Then
-            Dim ID As Collections.ObjectModel.Collection(Of Integer) = Nothing
+            Dim IDsPV As Collections.ObjectModel.Collection(Of Integer) = Nothing
             If CodiciPV IsNot Nothing AndAlso CodiciPV.Length > 0 Then
-                Using item As New Anag.PuntiVendita(My.Settings.DBParams)
-                    ID = item.GetItemIDs(String.Format("{0} IN ('{1}')", "Codice", String.Join("','", CodiciPV.Select(Function(c) If(c, String.Empty).Replace("'", "''")))), "Codice", 0)
+                Using PV As New Anag.PuntiVendita(My.Settings.DBParams)
+                    IDsPV = PV.GetItemIDs(String.Format("{0} IN ('{1}')", "Codice", String.Join("','", CodiciPV.Select(Function(c) If(c, String.Empty).Replace("'", "''")))), "Codice", 0)
                 End Using
             End If
 
@@ -115,7 +115,7 @@ Public Class Reports
             Using cn As SqlClient.SqlConnection = MSSqlServer.OpenDBConn(My.Settings.DBParams, 400, 120)
                 Dim cmd As New MSSqlServer.SqlDBStoredProc("uspRptArticoliOrdinatiPV", Nothing, Nothing)
                 cmd.ParamNames = {"@IDPuntiVendita", "@DataConsInizio", "@DataConsFine", "@CodStato"}
-                cmd.ParamValues = {If(ID Is Nothing = True, String.Empty, String.Join(",", ID)), DataConsInizio, DataConsFine, CodStato}
+                cmd.ParamValues = {If(IDsPV Is Nothing = True, String.Empty, String.Join(",", IDsPV)), DataConsInizio, DataConsFine, CodStato}
 
                 Dim dt As DataTable = MSSqlServer.GetDataTable(cmd, cn, "Report", Nothing, True, Nothing)
 
@@ -135,10 +135,10 @@ Public Class Reports
         Dim ris As Byte() = Nothing
 
         If CheckToken(Token) = True Then
-            Dim ID As Collections.ObjectModel.Collection(Of Integer) = Nothing
+            Dim IDsPV As Collections.ObjectModel.Collection(Of Integer) = Nothing
             If CodiciPV IsNot Nothing AndAlso CodiciPV.Length > 0 Then
-                Using item As New Anag.PuntiVendita(My.Settings.DBParams)
-                    ID = item.GetItemIDs(String.Format("{0} IN ('{1}')", "Codice", String.Join("','", CodiciPV.Select(Function(c) If(c, String.Empty).Replace("'", "''")))), "Codice", 0)
+                Using PV As New Anag.PuntiVendita(My.Settings.DBParams)
+                    IDsPV = PV.GetItemIDs(String.Format("{0} IN ('{1}')", "Codice", String.Join("','", CodiciPV.Select(Function(c) If(c, String.Empty).Replace("'", "''")))), "Codice", 0)
                 End Using
             End If
 
@@ -147,7 +147,7 @@ Public Class Reports
             Using cn As SqlClient.SqlConnection = MSSqlServer.OpenDBConn(My.Settings.DBParams, 400, 120)
                 Dim cmd As New MSSqlServer.SqlDBStoredProc("uspRptArticoliOrdinatiPVCliente", Nothing, Nothing)
                 cmd.ParamNames = {"@IDPuntiVendita", "@DataConsInizio", "@DataConsFine", "@CodStato"}
-                cmd.ParamValues = {If(ID Is Nothing = True, String.Empty, String.Join(",", ID)), DataConsInizio, DataConsFine, CodStato}
+                cmd.ParamValues = {If(IDsPV Is Nothing = True, String.Empty, String.Join(",", IDsPV)), DataConsInizio, DataConsFine, CodStato}
 
                 Dim dt As DataTable = MSSqlServer.GetDataTable(cmd, cn, "Report", Nothing, True, Nothing)
 
@@ -167,10 +167,10 @@ Public Class Reports
         Dim ris As Byte() = Nothing
 
         If CheckToken(Token) = True Then
-            Dim ID As Collections.ObjectModel.Collection(Of Integer) = Nothing
+            Dim IDsPV As Collections.ObjectModel.Collection(Of Integer) = Nothing
             If CodiciPV IsNot Nothing AndAlso CodiciPV.Length > 0 Then
-                Using item As New Anag.PuntiVendita(My.Settings.DBParams)
-                    ID = item.GetItemIDs(String.Format("{0} IN ('{1}')", "Codice", String.Join("','", CodiciPV.Select(Function(c) If(c, String.Empty).Replace("'", "''")))), "Codice", 0)
+                Using PV As New Anag.PuntiVendita(My.Settings.DBParams)
+                    IDsPV = PV.GetItemIDs(String.Format("{0} IN ('{1}')", "Codice", String.Join("','", CodiciPV.Select(Function(c) If(c, String.Empty).Replace("'", "''")))), "Codice", 0)
                 End Using
             End If
 
@@ -179,7 +179,7 @@ Public Class Reports
             Using cn As SqlClient.SqlConnection = MSSqlServer.OpenDBConn(My.Settings.DBParams, 400, 120)
                 Dim cmd As New MSSqlServer.SqlDBStoredProc("uspRptArticoliOrdinatiPVRepProdCliente", Nothing, Nothing)
                 cmd.ParamNames = {"@IDPuntiVendita", "@IDRepartiProd", "@DataConsInizio", "@DataConsFine", "@CodStato"}
-                cmd.ParamValues = {If(ID Is Nothing = True, String.Empty, String.Join(",", ID)), IDRepartiProd, DataConsInizio, DataConsFine, CodStato}
+                cmd.ParamValues = {If(IDsPV Is Nothing = True, String.Empty, String.Join(",", IDsPV)), IDRepartiProd, DataConsInizio, DataConsFine, CodStato}
 
                 Dim dt As DataTable = MSSqlServer.GetDataTable(cmd, cn, "Report", Nothing, True, Nothing)
 
@@ -225,8 +225,8 @@ Public Class Reports
         Dim ris As Byte() = Nothing
 
         If CheckToken(Token) = True Then
-            Dim ID As Collections.ObjectModel.Collection(Of Integer) = Nothing
-            Using item As New Anag.PuntiVendita(My.Settings.DBParams)
+            Dim IDsPV As Collections.ObjectModel.Collection(Of Integer) = Nothing
+            Using PV As New Anag.PuntiVendita(My.Settings.DBParams)
                 Dim Filtro As String
                 If CodiciPV Is Nothing OrElse CodiciPV.Length = 0 Then
                     Filtro = String.Format("{0} = 0 AND {1} = '19000101'", "FLMagEsterno", "DataDisattivazione")
@@ -234,7 +234,7 @@ Public Class Reports
                     Filtro = String.Format("{0} IN ('{1}')", "Codice", String.Join("','", CodiciPV.Select(Function(c) If(c, String.Empty).Replace("'", "''"))))
                 End If
 
-                ID = item.GetItemIDs(Filtro, "Codice", 0)
+                IDsPV = PV.GetItemIDs(Filtro, "Codice", 0)
             End Using
 
             Dim MSSqlServer As New MSSqlServer
@@ -242,7 +242,7 @@ Public Class Reports
             Using cn As SqlClient.SqlConnection = MSSqlServer.OpenDBConn(My.Settings.DBParams, 400, 120)
                 Dim cmd As New MSSqlServer.SqlDBStoredProc("uspRptFidelityClientiCrescitaFlessione ", Nothing, Nothing)
                 cmd.ParamNames = {"@IDPuntiVendita", "@DataInizio1", "@DataFine1", "@DataInizio2", "@DataFine2", "@PassPhrase"}
-                cmd.ParamValues = {String.Join(",", ID), DataInizio1.ToString("yyyyMMdd"), DataFine1.ToString("yyyyMMdd"), DataInizio2.ToString("yyyyMMdd"), DataFine2.ToString("yyyyMMdd"), [Shared].Stringhe.Decode(PassPhrase, "TOKEN_KEY_PLACEHOLDER")}
+                cmd.ParamValues = {String.Join(",", IDsPV), DataInizio1.ToString("yyyyMMdd"), DataFine1.ToString("yyyyMMdd"), DataInizio2.ToString("yyyyMMdd"), DataFine2.ToString("yyyyMMdd"), [Shared].Stringhe.Decode(PassPhrase, "TOKEN_KEY_PLACEHOLDER")}
 
                 Dim dt As DataTable = MSSqlServer.GetDataTable(cmd, cn, "Report", Nothing, True, Nothing)
 
@@ -263,8 +263,8 @@ Public Class Reports
         Dim ris As Byte() = Nothing
 
         If CheckToken(Token) = True Then
-            Dim ID As Collections.ObjectModel.Collection(Of Integer) = Nothing
-            Using item As New Anag.PuntiVendita(My.Settings.DBParams)
+            Dim IDsPV As Collections.ObjectModel.Collection(Of Integer) = Nothing
+            Using PV As New Anag.PuntiVendita(My.Settings.DBParams)
                 Dim Filtro As String
                 If CodiciPV Is Nothing OrElse CodiciPV.Length = 0 Then
                     Filtro = String.Format("{0} = 0 AND {1} = '19000101'", "FLMagEsterno", "DataDisattivazione")
@@ -272,7 +272,7 @@ Public Class Reports
                     Filtro = String.Format("{0} IN ('{1}')", "Codice", String.Join("','", CodiciPV.Select(Function(c) If(c, String.Empty).Replace("'", "''"))))
                 End If
 
-                ID = item.GetItemIDs(Filtro, "Codice", 0)
+                IDsPV = PV.GetItemIDs(Filtro, "Codice", 0)
             End Using
 
             Dim MSSqlServer As New MSSqlServer
@@ -280,7 +280,7 @@ Public Class Reports
             Using cn As SqlClient.SqlConnection = MSSqlServer.OpenDBConn(My.Settings.DBParams, 400, 120)
                 Dim cmd As New MSSqlServer.SqlDBStoredProc("uspRptFidelityClientiAttiviPeriodo ", Nothing, Nothing)
                 cmd.ParamNames = {"@IDPuntiVendita", "@DataInizio", "@DataFine", "@ValSpesaMin", "@ValSpesaMax", "@PassPhrase"}
-                cmd.ParamValues = {String.Join(",", ID), DataInizio.ToString("yyyyMMdd"), DataFine.ToString("yyyyMMdd"), ValSpesaMin, ValSpesaMax, [Shared].Stringhe.Decode(PassPhrase, "TOKEN_KEY_PLACEHOLDER")}
+                cmd.ParamValues = {String.Join(",", IDsPV), DataInizio.ToString("yyyyMMdd"), DataFine.ToString("yyyyMMdd"), ValSpesaMin, ValSpesaMax, [Shared].Stringhe.Decode(PassPhrase, "TOKEN_KEY_PLACEHOLDER")}
 
                 Dim dt As DataTable = MSSqlServer.GetDataTable(cmd, cn, "Report", Nothing, True, Nothing)
 
